@@ -1,0 +1,13 @@
+namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
+{
+    public enum AcqState
+    {
+        eNONE,
+        eINIT,
+        eIDLE,
+        eSWITCH_LASERS,
+        eAUTORANGING,
+        eACQUIRING,
+        eERROR
+    }
+}

@@ -1,0 +1,9 @@
+namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
+{
+    public enum HeadDesignation
+    {
+        eSTATIONARY,
+        eMOVEABLE,
+        eUNASSIGNED
+    }
+}

@@ -1,0 +1,8 @@
+namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
+{
+    public enum SwitchState
+    {
+        eON,
+        eOFF
+    }
+}

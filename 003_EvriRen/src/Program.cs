@@ -1,0 +1,10 @@
+namespace EvriRen
+{
+    static class Program
+    {
+        static void Main()
+        {
+            var pdfCreator = new CreatePDF();
+        }
+    }
+}
