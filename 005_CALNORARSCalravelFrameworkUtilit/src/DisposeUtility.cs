@@ -12,7 +12,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             eDISPOSE_UNMANAGED
         }
 
-        public static void SafeDispose(IDisposable clsDisposable)
+        public static void SafeDispose(this IDisposable clsDisposable)
         {
             if (null != clsDisposable)
             {
