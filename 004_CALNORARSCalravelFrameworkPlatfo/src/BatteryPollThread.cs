@@ -37,7 +37,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform
         }
         ~BatteryPollThread()
         {
-            DoDispose(DisposeUtility.DisposeOption.eDO_UNMANAGED);
+            DoDispose(DisposeUtility.DisposeOption.eDISPOSE_UNMANAGED);
         }
 
         /// <summary>
@@ -67,7 +67,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform
         /// </summary>
         public void Dispose()
         {
-            DoDispose(DisposeUtility.DisposeOption.eDO_ALL);
+            DoDispose(DisposeUtility.DisposeOption.eDISPOSE_ALL);
             GC.SuppressFinalize(this);
         }
         /// <summary>
@@ -94,12 +94,12 @@ namespace CALNORA.RS.Calravel.Framework.Platform
             {
                 switch (eDisposeOption)
                 {
-                    case DisposeUtility.DisposeOption.eDO_ALL:
+                    case DisposeUtility.DisposeOption.eDISPOSE_ALL:
                         DoDisposeUnmanaged();
                         DoDisposeManaged();
                         break;
 
-                    case DisposeUtility.DisposeOption.eDO_UNMANAGED:
+                    case DisposeUtility.DisposeOption.eDISPOSE_UNMANAGED:
                         DoDisposeUnmanaged();
                         break;
 

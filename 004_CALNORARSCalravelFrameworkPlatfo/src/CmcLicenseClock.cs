@@ -202,7 +202,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform
                 int n64 = des.BlockSize / 8;
 
                 // Unit ID can be less than 8 characters so pad the string
-                string strKey = PdkApi.GetUnitIdStr().PadLeft(n64, '0');
+                string strKey = PdkApi.Platform.GetUnitIdStr().PadLeft(n64, '0');
 
                 // prefer last 8 characters
                 strKey = strKey.Substring(strKey.Length - n64);

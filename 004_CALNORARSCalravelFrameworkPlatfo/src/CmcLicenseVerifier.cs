@@ -399,7 +399,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform
                     }
                 }
 
-                if (strDeviceIdCompare != PdkApi.GetUnitIdStr())
+                if (strDeviceIdCompare != PdkApi.Platform.GetUnitIdStr())
                 {
                     eValid = CmcLicenseProvider.ValidStatus.eDEVICE_ID_ERROR;
                 }

@@ -79,7 +79,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform
         /// <summary>Cleans up instance of Emulation.</summary>
         public void Dispose()
         {
-            Dispose(DisposeUtility.DisposeOption.eFullDispose);
+            Dispose(DisposeUtility.DisposeOption.eDISPOSE_ALL);
             
             GC.SuppressFinalize(this);
         }
@@ -102,7 +102,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform
         /// <summary>Destructor.</summary>
         ~Emulation()
         {
-            Dispose(DisposeUtility.DisposeOption.eFinalise);
+            Dispose(DisposeUtility.DisposeOption.eDISPOSE_UNMANAGED);
         }
 
         /// <summary>Called by the Timer decrementTimer.Tick eventHandler. 
@@ -135,12 +135,12 @@ namespace CALNORA.RS.Calravel.Framework.Platform
             {
                 switch (eDisposeOption)
                 {
-                    case DisposeUtility.DisposeOption.eFullDispose:
+                    case DisposeUtility.DisposeOption.eDISPOSE_ALL:
                         DisposeUnmanaged();
                         DisposeManaged();
                         break;
                     
-                    case DisposeUtility.DisposeOption.eFinalise:
+                    case DisposeUtility.DisposeOption.eDISPOSE_UNMANAGED:
                         DisposeUnmanaged();
                         break;
                         
