@@ -253,7 +253,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             string strValue;
             try
             {
-                strValue = m_clsResourceManager.GetString(strName, m_clsCurrentCulture);
+                strValue = m_clsResourceManager.GetString(strName, m_clsCurrentCulture) ?? k_strInvalidStringIdPrefix + strName;
                 Log.Instance().Info("Translated value of {0} = {1}", strName, strValue);
             }
             catch (Exception clsException)

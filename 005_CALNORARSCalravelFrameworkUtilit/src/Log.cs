@@ -301,7 +301,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         /// <param name="aclsArgs"></param>
         public void Err(System.Exception excpToLog, string strDesc, params object[] aclsArgs)
         {
-            StringBuilder clsStringBuilder = new StringBuilder(strDesc);
+            StringBuilder clsStringBuilder = new StringBuilder();
 
             string strStackTrace = excpToLog.StackTrace.TrimStart(new char[] { ' ' });
             string strSpacePrefix = new string(' ', Log.k_nSizePrefix);
@@ -321,7 +321,9 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             clsStringBuilder.AppendLine(strStackTrace);
             clsStringBuilder.Append(strSpacePrefix);
 
-            Err(clsStringBuilder.ToString(), aclsArgs);
+            // The exception's text is no format string: escape it when the description is formatted
+            string strException = clsStringBuilder.ToString();
+            Err(strDesc + ((aclsArgs != null && aclsArgs.Length > 0) ? strException.Replace("{", "{{").Replace("}", "}}") : strException), aclsArgs);
         }
 
         /// <summary>

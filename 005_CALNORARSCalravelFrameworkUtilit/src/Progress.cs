@@ -254,7 +254,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         List<Value> lstResult = new List<Value>();
         lock( this )
         {
-          lstResult = m_lstValues;
+          lstResult.AddRange( m_lstValues );
         };
         return lstResult;
       }
