@@ -199,10 +199,10 @@ namespace EvriRen
 		private PDFPage pageOne;
 		private PDFPage pageTwo;
 
-		private PDFFontBase BIG_FONT;
-		private PDFFontBase MEDIUM_FONT;
-		private PDFFontBase SMALL_FONT;
-		private PDFFontBase TINY_FONT;
+		private static PDFFontBase BIG_FONT;
+		private static PDFFontBase MEDIUM_FONT;
+		private static PDFFontBase SMALL_FONT;
+		private static PDFFontBase TINY_FONT;
 		private PDFDocument doc = new PDFDocument();
 
 
