@@ -154,30 +154,30 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             double fVoltage = 0;
             OpCodes eRet = GetBatteryVoltage(ref fVoltage);
-            if (eRet == OpCodes.SUCCESS)
+            if (eRet == OpCodes.eSUCCESS)
             {
                 BatteryVoltageLimits stcVLimits = GetBatteryVoltageLimits();
                 if (fVoltage > stcVLimits.FullGoodBoundary)
                 {
-                    reState = BatteryDefines.State.eFull;
+                    reState = BatteryDefines.State.eFULL;
                 }
                 else if (fVoltage > stcVLimits.GoodLowBoundary)
                 {
-                    reState = BatteryDefines.State.eGood;
+                    reState = BatteryDefines.State.eGOOD;
                 }
                 else if (fVoltage > stcVLimits.LowCriticalBoundary)
                 {
-                    reState = BatteryDefines.State.eLowCritical;
+                    reState = BatteryDefines.State.eLOW;
                 }
                 else
                 {
-                    reState = BatteryDefines.State.eCritical;
+                    reState = BatteryDefines.State.eCRITICAL;
                 }
             }
             else
             {
                 Log.Instance().Err("Failed({0}) to retrieve battery voltage level, cannot determine battery state", eRet);
-                reState = BatteryDefines.State.eEmpty;
+                reState = BatteryDefines.State.eUNKNOWN;
             }
             return eRet;
         }
@@ -270,9 +270,9 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         #region Protected/Private Fields - constants
 
         // Sensor is inverted (away from target)
-        protected readonly double k_fSensorToMeasDatumAdjustmentV1 = UnitsManager.Instance().ToBase(-18.18, UnitsManager.Unit.eMILLIMETERS);
+        protected readonly double k_fSensorToMeasDatumAdjustmentV1 = UnitsManager.Instance().ToBase(-18.18, UnitsManager.Unit.eMM);
         
-        private readonly double k_fDefaultCcdLength = UnitsManager.Instance().ToBase(36.05, UnitsManager.Unit.eMILLIMETERS);
+        private readonly double k_fDefaultCcdLength = UnitsManager.Instance().ToBase(36.05, UnitsManager.Unit.eMM);
 
         private const int k_nDefaultNumCentroidAvgsLow          = 3;
         private const int k_nDefaultNumCentroidAvgsStandard     = 5;
@@ -354,7 +354,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
         ~AlignmentHead()
         {
-            Dispose(DisposeUtility.DisposeOption.eFINALIZING);
+            Dispose(DisposeUtility.DisposeOption.eDISPOSE_UNMANAGED);
             // Do not re-create Dispose clean-up code here.  
             // Calling Dispose(false) is optimal in terms of  
             // readability and maintainability.
@@ -363,7 +363,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
         public void Dispose()
         {
-            Dispose(DisposeUtility.DisposeOption.eDISPOSING);
+            Dispose(DisposeUtility.DisposeOption.eDISPOSE_ALL);
             GC.SuppressFinalize(this);
         }
 
@@ -389,12 +389,12 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
             switch (disposeOption)
             {
-                case DisposeUtility.DisposeOption.eDISPOSING:
+                case DisposeUtility.DisposeOption.eDISPOSE_ALL:
                     DisposeUnmanaged();
                     DisposeManaged();
                     break;
 
-                case DisposeUtility.DisposeOption.eFINALIZING:
+                case DisposeUtility.DisposeOption.eDISPOSE_UNMANAGED:
                     DisposeUnmanaged();
                     break;
 

@@ -142,7 +142,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
             switch (eMode)
             {
-                case Mode.ePOWERDOWN:
+                case Mode.eMODE_UNINITIALISED:
                     if (m_bReinitNetwork)
                     {
                         m_bReinitNetwork = false;
@@ -150,7 +150,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                     }
                     else
                     {
-                        CommsStatus = CommsStatus.eINACTIVE;
+                        CommsStatus = CommsStatus.eNOT_INITIALISED;
 
                         if (m_bRestartNetwork)
                         {
@@ -161,19 +161,22 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
                     break;
 
-                case Mode.eINITIALISING:
-                case Mode.eNETWORK_CHANGE:
-                case Mode.eWIRELESS_TEST:
-                    CommsStatus = CommsStatus.eINITIALIZING;
+                case Mode.eMODE_INITIALISING:
+                case Mode.eMODE_SHUTDOWN:
+                    CommsStatus = CommsStatus.eNOT_READY;
                     break;
 
-                case Mode.eREADY:
+                case Mode.eMODE_AWAITING_RESPONSE:
+                    // A command's round trip: the module stays in the state it was in
+                    break;
+
+                case Mode.eMODE_READY:
                     OnZigBitModeReady();
                     break;
 
                 default:
                     Log.Instance().Err("Invalid/unexpected ZigBit comms mode received {0}", eMode);
-                    CommsStatus = CommsStatus.eFAILED;
+                    CommsStatus = CommsStatus.eERROR;
                     m_bReinitNetwork = false;
                     m_bRestartNetwork = false;
                     break;
@@ -197,7 +200,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                     SavePANConfig();
 
                     // Consider ze-boots operational at this point.
-                    CommsStatus = CommsStatus.eOPERATIONAL;
+                    CommsStatus = CommsStatus.eREADY;
                 }
                 else if (!HandheldConfig.IsExtendedAddressNull() &&
                          Device.IsExtendedAddressValid(HandheldConfig.ExtendedAddress))
@@ -225,7 +228,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             else
             {
                 // Ze-boots operational
-                CommsStatus = CommsStatus.eOPERATIONAL;
+                CommsStatus = CommsStatus.eREADY;
             }
 
             if (m_bCheckVersion)
@@ -258,7 +261,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         /// </summary>
         ~AlignmentHeadsManager()
         {
-            Dispose(DisposeUtility.DisposeOption.Unmanaged);
+            Dispose(DisposeUtility.DisposeOption.eDISPOSE_UNMANAGED);
         }
 
         /// <summary>
@@ -266,7 +269,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         /// </summary>
         public void Dispose()
         {
-            Dispose(DisposeUtility.DisposeOption.Managed);
+            Dispose(DisposeUtility.DisposeOption.eDISPOSE_ALL);
 
             // No need to run finalizer as its already been disposed
             GC.SuppressFinalize(this);
@@ -280,14 +283,14 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             if (!IsSimulating)
             {
-                if (CommsStatus != CommsStatus.eINACTIVE)
+                if (CommsStatus != CommsStatus.eNOT_INITIALISED)
                 {
                     Log.Instance().Err("Cannot enable simulation mode as real head network is currently active {0}", CommsStatus);
                 }
                 else
                 {
                     IsSimulating = true;
-                    CommsStatus = CommsStatus.eOPERATIONAL;
+                    CommsStatus = CommsStatus.eREADY;
                     CreatePairedHeads();
                 }
             }
@@ -303,7 +306,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             if (IsSimulating)
             {
                 IsSimulating = false;
-                CommsStatus = CommsStatus.eINACTIVE;
+                CommsStatus = CommsStatus.eNOT_INITIALISED;
                 CreatePairedHeads();
             }
         }
@@ -354,7 +357,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         /// </summary>
         public void ShutdownComms()
         {
-            if (CommsStatus != CommsStatus.eINACTIVE)
+            if (CommsStatus != CommsStatus.eNOT_INITIALISED)
             {
                 m_clsZigBit.Shutdown();
             }
@@ -619,7 +622,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             m_evtPowerHandler.Set();
 
-            if (m_clsZigBit.CommsMode == Mode.ePOWERDOWN)
+            if (m_clsZigBit.CommsMode == Mode.eMODE_UNINITIALISED)
             {
                 EnableActivePAN();
             }
@@ -634,13 +637,13 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             if (!IsDisposed)
             {
-                if (eDisposeOption == DisposeUtility.DisposeOption.Managed)
+                if (eDisposeOption == DisposeUtility.DisposeOption.eDISPOSE_ALL)
                 {
                     // Unmanaged first
                     DisposeUnmanaged();
                     DisposeManaged();
                 }
-                else if (eDisposeOption == DisposeUtility.DisposeOption.Unmanaged)
+                else if (eDisposeOption == DisposeUtility.DisposeOption.eDISPOSE_UNMANAGED)
                 {
                     DisposeUnmanaged();
                 }
@@ -658,7 +661,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         private void DisposeManaged()
         {
             PowerHandler.Instance().Deregister(this);
-            m_lstPairedHeads.SafeDispose();
+            DisposeUtility.SafeDispose(m_lstPairedHeads);
             m_lstPairedHeads.Clear();
 
             m_clsZigBit.ModeChanged -= OnZigBitModeChanged;
@@ -683,8 +686,8 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             Stopwatch clsWatch = new Stopwatch();
             clsWatch.Start();
             while (clsWatch.ElapsedMilliseconds < 10000 &&
-                   CommsStatus != CommsStatus.eINACTIVE &&
-                   CommsStatus != CommsStatus.eFAILED)
+                   CommsStatus != CommsStatus.eNOT_INITIALISED &&
+                   CommsStatus != CommsStatus.eERROR)
             {
                 Thread.Sleep(200);
             }
@@ -778,7 +781,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             m_clsZigBit.ChannelMask = rowPANConfig.ChannelMask;
             m_clsZigBit.ShortAddress = rowHandHeld.ShortAddress;
             m_clsZigBit.UseHandshaking = rowPANConfig.UseHandshaking;
-            m_clsZigBit.CommsRole = Role.eCOORDINATOR;
+            m_clsZigBit.CommsRole = Role.eROLE_COORDINATOR;
 
             CreatePairedHeads();
 
@@ -803,7 +806,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
         private void CreatePairedHeads()
         {
-            m_lstPairedHeads.SafeDispose();
+            DisposeUtility.SafeDispose(m_lstPairedHeads);
             m_lstPairedHeads.Clear();
 
             if (IsSimulating)
@@ -887,8 +890,8 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             }
             else
             {
-                if (CommsStatus == CommsStatus.eINITIALIZING ||
-                    CommsStatus == CommsStatus.eOPERATIONAL)
+                if (CommsStatus == CommsStatus.eNOT_READY ||
+                    CommsStatus == CommsStatus.eREADY)
                 {
                     Log.Instance().Err("Cannot init PAN as it's currently active {0}", CommsStatus);
                     bSuccess = false;
@@ -1051,7 +1054,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             m_strSerialNetVersion = string.Empty;
             m_bVersionValid = false;
             
-            if (CommsStatus == CommsStatus.eOPERATIONAL)
+            if (CommsStatus == CommsStatus.eREADY)
             {
                 m_clsZigBit.QueryVersion();
                 m_bCheckVersion = false;
@@ -1246,7 +1249,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
             if (!m_clsZigBit.PerformErrorRecovery())
             {
-                eOpCode = OpCodes.eFAIL;
+                eOpCode = OpCodes.eCOMMS_ERROR;
             }
 
             if (CommsRecoveryComplete != null)
@@ -1263,7 +1266,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             try
             {
-                return new Version(strVer.Remove(0, 2));
+                return new Version(strVer.Remove(0, 1));
             }
             catch (Exception e)
             {

@@ -199,13 +199,13 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                     }
                     if (IsAngleValid)
                     {
-                        clsBuilder.Append(String.Format("angle:{0:0.000}° ", clsUnits.FromBase(Angle, UnitsManager.Unit.eDEGREE)));
+                        clsBuilder.Append(String.Format("angle:{0:0.000}° ", clsUnits.FromBase(Angle, UnitsManager.Unit.eDEGREES)));
                     }
                     if (IsTemperaturesValid)
                     {
                         clsBuilder.Append(String.Format("internal_temp:{0:0.000}°C external_temp:{1:0.000}°C",
-                            clsUnits.FromBase(InternalTemp, UnitsManager.Unit.eCELSIUS),
-                            clsUnits.FromBase(ExternalTemp, UnitsManager.Unit.eCELSIUS)));
+                            clsUnits.FromBase(InternalTemp, UnitsManager.Unit.eDEGREES_C),
+                            clsUnits.FromBase(ExternalTemp, UnitsManager.Unit.eDEGREES_C)));
                     }
                     return clsBuilder.ToString();
                 }
@@ -489,7 +489,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                         break;
                 }
 
-                if ((Math.Abs(fResult - 0.0) < Math.Pow(10.0, (double)(-ndecimals))))
+                if ((Math.Abs(1.0 / fResult) < Math.Pow(10.0, (double)(-ndecimals))))
                 {
                     Log.Instance().Err("Can't correct for {0} orientation at {1}radians", CurrentCorrectionPlane, fAvgAngle);
                     fResult = 0.0;
@@ -858,7 +858,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         private double m_fSensorOffset = UnitsManager.Instance().ToBase(6.0, UnitsManager.Unit.eMM);
         public double SensorOffset { get { return m_fSensorOffset; } set { m_fSensorOffset = value; } }
         
-        private double m_fAngleSmoothingThreshold = UnitsManager.Instance().ToBase(0.5, UnitsManager.Unit.eDEGREE);
+        private double m_fAngleSmoothingThreshold = UnitsManager.Instance().ToBase(0.5, UnitsManager.Unit.eDEGREES);
         public double AngleSmoothingThreshold { get { return m_fAngleSmoothingThreshold; } set { m_fAngleSmoothingThreshold = value; } }
         public int MaxAngleBiasCount { get { return m_nMaxAngleBiasCount; } set { m_nMaxAngleBiasCount = value; } }
         public int MaxNumAnglesAveraged { get { return m_nMaxNumAnglesAveraged; } set { m_nMaxNumAnglesAveraged = value; } }

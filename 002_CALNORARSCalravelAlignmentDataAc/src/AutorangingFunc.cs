@@ -90,7 +90,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                         {
                             var clsUnits = UnitsManager.Instance();
 
-                            var dMaxAutorangeDist = clsUnits.ToBase(AlignmentHead.MaxAutorangeDistance, UnitsManager.Unit.eMillimetre);
+                            var dMaxAutorangeDist = clsUnits.ToBase(AlignmentHead.MaxAutorangeDistance, UnitsManager.Unit.eMM);
                             var dDistance = m_clsCmd.DistanceBetweenHeads;
 
                             // Check Distance against MaxAutorangeDistance
@@ -110,7 +110,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                                 int nLaserBrightness = AlignmentHead.LaserBrightnessTable.GetLaserBrightness(dDistance);
 
                                 Log.Instance().Info("Set Laser Brightness From Table @{0}mm = {1}",
-                                                    clsUnits.FromBase(dDistance, UnitsManager.Unit.eMillimetre),
+                                                    clsUnits.FromBase(dDistance, UnitsManager.Unit.eMM),
                                                     nLaserBrightness);
 
                                 // Align and Confirm this Laser Brightness.
@@ -467,7 +467,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             OpCodes eOpCode;
 
-            if (m_clsCmd.DistanceBetweenHeads >= AlignmentHead.MaxAutorangeDistance)
+            if (m_clsCmd.DistanceBetweenHeads >= UnitsManager.Instance().ToBase(AlignmentHead.MaxAutorangeDistance, UnitsManager.Unit.eMM))
             {
                 rnSaturationLevel = 3500;
                 eOpCode = OpCodes.eSUCCESS;

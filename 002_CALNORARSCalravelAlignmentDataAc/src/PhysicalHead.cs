@@ -479,7 +479,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 bool bPresent = false;
                 for (int nIndex = 0; nIndex < m_clsZigBit.NumChildren; ++nIndex)
                 {
-                    if (m_clsZigBit.GetChildAddress(nIndex) == ShortAddress)
+                    if (m_clsZigBit[nIndex] == ShortAddress)
                     {
                         bPresent = true;
                         break;
@@ -774,13 +774,13 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
             double fAngle = clsInclinoCalibs.GetCalibratedAngle(GetTypeOfHead(), mapReadings);
             fAngle = clsInclinoCalibs.AdjustAngle(GetTypeOfHead(), fAngle);
-            fAngle = UnitsManager.Instance().ToBase(fAngle, UnitsManager.Unit.eMILS);
+            fAngle = UnitsManager.Instance().ToBase(fAngle, UnitsManager.Unit.eDEGREES);
 
             // mirror the angle if required
             if(((GetTypeOfHead() ==  HeadType.eHEAD_A) && 
                     (Designation == HeadDesignation.eMOVEABLE)) ||
                ((GetTypeOfHead() == HeadType.eHEAD_B) &&
-                    (Designation == HeadDesignation.eFIXED)))
+                    (Designation == HeadDesignation.eSTATIONARY)))
             {
                 clsInclinometerData.Angle = fAngle;
             }
@@ -830,7 +830,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             double fCentroid = Convert.ToInt32(strResponse, 16);
             fCentroid = (fCentroid / k_fCentroidScale) * k_fPixelPitch_um;
-            fCentroid = UnitsManager.Instance().ToBase(fCentroid * 0.001, UnitsManager.Unit.eMILLIMETERS);
+            fCentroid = UnitsManager.Instance().ToBase(fCentroid * 0.001, UnitsManager.Unit.eMM);
             return fCentroid;
         }
         #region ParseStatus
@@ -883,7 +883,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                     }
 
                     rclsStatusData = new StatusData(bIsPaired, eHeadType, lPANId, bIsLaserOn,
-                        bIsDarkFieldSubEnabled, m_stcCalDate, clsBitCloudVersion, clsStrVersion,
+                        bIsDarkFieldSubEnabled, m_stcCalDate, clsStrVersion, clsBitCloudVersion,
                         m_eVariant);
                 }
                 catch (Exception clsException)
@@ -1053,7 +1053,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                     {
                         //fire one recovery attempt when comms mode becomes offline
                         //during a sequence
-                        if (m_clsZigBit.CommsMode == Mode.eOFFLINE)
+                        if (m_clsZigBit.CommsMode == Mode.eMODE_ERROR)
                         {
                             eOpCode = AlignmentHeadsManager.Instance().PerformCommsRecovery();
                         }
@@ -1121,12 +1121,12 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 Log.Instance().Info("Tx: {0} -> {1}", strCmdId, ShortAddress.ToString("X"));
                 SendStatus eStatus = m_clsZigBit.SendText(ShortAddress, strFrame);
 
-                if (eStatus != SendStatus.eSUCCESS)
+                if (eStatus != SendStatus.eOK)
                 {
                     Log.Instance().Err("Failed({0}) to send frame {1} to {2}",
                                        eStatus, strFrame, ShortAddress.ToString("X"));
 
-                    if (eStatus == SendStatus.eNO_ACK)
+                    if (eStatus == SendStatus.eTIMEOUT)
                     {
                         if (!IsOnPAN)
                         {

@@ -249,7 +249,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
                 // Construct C# inclinometer object from X & Y angles
                 InclinometerData clsInclinometerData = new InclinometerData(this.Designation);
-                clsInclinometerData.Angle = UnitsManager.Instance().ToBase(Math.Atan2(fY, fX), UnitsManager.Unit.ANGLE_DEGREES_360);
+                clsInclinometerData.Angle = UnitsManager.Instance().ToBase(Math.Atan2(fY, fX), UnitsManager.Unit.eRADIAN);
                 // Remember to adjust the reading if necessary for the stationary heads
                 if (Designation == HeadDesignation.eSTATIONARY)
                 {
@@ -299,8 +299,8 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 strRx = m_clsTcpComms.Transact("?Temperature: " + GetTypeOfHead().ToString());
                 rfExternal = Convert.ToDouble(strRx);
                 rfInternal = rfExternal + 1.33;
-                rfInternal = UnitsManager.Instance().ToBase(rfInternal, UnitsManager.Unit.TEMP_CELSIUS);
-                rfExternal = UnitsManager.Instance().ToBase(rfExternal, UnitsManager.Unit.TEMP_CELSIUS);
+                rfInternal = UnitsManager.Instance().ToBase(rfInternal, UnitsManager.Unit.eDEGREES_C);
+                rfExternal = UnitsManager.Instance().ToBase(rfExternal, UnitsManager.Unit.eDEGREES_C);
             }
             catch (Exception srcEx)
             {
