@@ -137,7 +137,10 @@ namespace CALNORA.RS.Calravel.Framework.Platform
         private void StopPollThread()
         {
             m_evtIsBatteryPollingDone.Set();
-            m_evtIsBatteryThreadDone.WaitOne();
+            if (m_thrdPoll != null)
+            {
+                m_evtIsBatteryThreadDone.WaitOne();
+            }
         }
         private bool IsPollingBattery()
         {

@@ -44,7 +44,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform
             // Set the repeat based on key preference.
             try
             {
-                using (RegistryKey clsKeybdKey = Registry.CurrentUser.OpenSubKey(@"\ControlPanel\Keybd", true))
+                using (RegistryKey clsKeybdKey = Registry.CurrentUser.OpenSubKey(@"ControlPanel\Keybd", true))
                 {
                     if (clsKeybdKey == null)
                     {
