@@ -10,7 +10,7 @@ Public Class SRECFile
 
         Try
 
-         Using fs As New IO.FileStream(strSRECFnm, IO.FileMode.Open)
+         Using fs As New IO.FileStream(strSRECFnm, IO.FileMode.Open, IO.FileAccess.Read)
             Using br As New IO.BinaryReader(fs)
                ' This loop never exits by itself; only the end-of-stream exception below ends it.
                Do

@@ -1433,7 +1433,8 @@ Partial Public Class Device
                End If
 
             Else
-               nSeqIdx = 0
+               ' The byte that broke a partial match may start the sequence afresh
+               nSeqIdx = If(abySeq(0) = m_abyFwUpdateResponseData(nCandidatePos), 1, 0)
 
             End If
          Next nCandidatePos
@@ -2233,11 +2234,11 @@ Partial Public Class Device
             ' which the module is left to reject.
             Select Case Me.CommsRole
                Case Role.eROLE_COORDINATOR
-                  strValue = RoleID.eID_COORDINATOR.ToString("X")
+                  strValue = CInt(RoleID.eID_COORDINATOR).ToString("X")
                Case Role.eROLE_ROUTER
-                  strValue = RoleID.eID_ROUTER.ToString("X")
+                  strValue = CInt(RoleID.eID_ROUTER).ToString("X")
                Case Role.eROLE_END
-                  strValue = RoleID.eID_END.ToString("X")
+                  strValue = CInt(RoleID.eID_END).ToString("X")
                Case Else
                   strValue = "???"
             End Select
