@@ -134,7 +134,7 @@ namespace CALNORA.RS.Calravel.Framework.DataAcquisition
         private void PostClientEvent(AcquisitionEvent evtClient)
         {
             Control clsInvoker = ClientInvoker;
-            if (clsInvoker != null && !clsInvoker.IsDisposed && clsInvoker.InvokeRequired)
+            if (clsInvoker != null && !clsInvoker.IsDisposed && clsInvoker.IsHandleCreated)
             {
                 try
                 {
