@@ -107,12 +107,12 @@ namespace CALNORA.RS.Calravel.Framework.Platform.Tests
         {
             Emulation clsEmulation = Emulation.Instance();
             Assert.True(clsEmulation.IsEmulating);
-            ((System.Windows.Forms.Timer)typeof(Emulation).GetField("m_tmrBattLevelDecrement", k_ePrivate).GetValue(clsEmulation)).Interval = 10;
+            System.Windows.Forms.Timer tmrDecrement = (System.Windows.Forms.Timer)typeof(Emulation).GetField("m_tmrBattLevelDecrement", k_ePrivate).GetValue(clsEmulation);
+            TestSetup.UiThread.Send(clsState => tmrDecrement.Interval = 100, null);
             clsEmulation.BatteryLevel = 1;
             List<int> anLevels = new List<int> { 1 };
-            for (DateTime clsEnd = DateTime.Now.AddSeconds(5); anLevels.Count < 3 && DateTime.Now < clsEnd; Thread.Sleep(5))
+            for (DateTime clsEnd = DateTime.Now.AddSeconds(5); anLevels.Count < 3 && DateTime.Now < clsEnd; Thread.Sleep(1))
             {
-                Application.DoEvents();
                 if (clsEmulation.BatteryLevel != anLevels[anLevels.Count - 1])
                 {
                     anLevels.Add(clsEmulation.BatteryLevel);

@@ -1,16 +1,22 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Threading;
+using System.Windows.Forms;
 using Microsoft.Win32;
 
 [assembly: System.Runtime.InteropServices.Guid("5b7c3e2a-4f1d-4c8e-9a6b-2d3f4e5a6b7c")]
 
 namespace CALNORA.RS.Calravel.Framework.Platform.Tests
 {
-    /// <summary>User folder of every test: emulating (IsEmulating.txt), as on a desktop try.</summary>
+    /// <summary>
+    /// User folder of every test: emulating (IsEmulating.txt), as on a desktop try. Emulation starts
+    /// on a UI thread of its own, as in the program, so that its timer ticks whichever thread runs a test.
+    /// </summary>
     internal static class TestSetup
     {
         public static readonly string UserPath = Path.Combine(Path.GetTempPath(), "PlatformTests" + Guid.NewGuid().ToString("N"));
+        public static SynchronizationContext UiThread;
 
         static TestSetup()
         {
@@ -18,6 +24,21 @@ namespace CALNORA.RS.Calravel.Framework.Platform.Tests
             File.WriteAllText(Path.Combine(UserPath, "IsEmulating.txt"), string.Empty);
             CMCPath.UserPath = UserPath;
             CMCPath.ResourcesPath = Path.Combine(UserPath, "Resources");
+            SynchronizationContext clsUiThread = null;
+            using (ManualResetEvent evtReady = new ManualResetEvent(false))
+            {
+                Thread thrdUi = new Thread(() =>
+                {
+                    Emulation.Instance();
+                    clsUiThread = new WindowsFormsSynchronizationContext();
+                    evtReady.Set();
+                    Application.Run();
+                });
+                thrdUi.IsBackground = true;
+                thrdUi.Start();
+                evtReady.WaitOne();
+            }
+            UiThread = clsUiThread;
         }
 
         public static void Once()
