@@ -11,7 +11,7 @@ dotnet build CALNORA.sln -nologo -v q || exit 1
 xunit=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 passed=0 failed=0
 for dll in */tests/bin/Debug/*.Tests.dll; do
-    out=$(xvfb-run -a mono "$xunit" "$dll" -noappdomain -parallel none 2>&1)
+    out=$(xvfb-run -a timeout 600 mono "$xunit" "$dll" -noappdomain -parallel none 2>&1)
     echo "$out"
     line=$(echo "$out" | grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*' | tail -1)
     [ -n "$line" ] || { echo "no test summary from $dll"; failed=$((failed + 1)); continue; }
