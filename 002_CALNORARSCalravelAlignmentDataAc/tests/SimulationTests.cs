@@ -1,0 +1,62 @@
+using System;
+using System.IO;
+using System.Linq;
+using CALNORA.RS.Calravel.Framework.Comms;
+using CALNORA.RS.Calravel.Framework.DataAcquisition;
+using CALNORA.RS.Calravel.Framework.Utilities;
+using Stubs.HeadSimulator;
+using Xunit;
+
+namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
+{
+    public class SimulationTests
+    {
+        [Fact]
+        public void SimulatedHeadsAcquireFromThePCSimulatorWhileRealCommsAreInactive()
+        {
+            HeadRig.Start();
+            AlignmentHeadsManager clsManager = HeadRig.Manager;
+            Assert.False(clsManager.EnableSimulationMode());   // not while the real network is up
+            clsManager.ShutdownComms();
+            Assert.True(HeadRig.WaitFor(() => clsManager.CommsStatus == CommsStatus.eNOT_INITIALISED));
+
+            using (HeadSimulator clsSimulator = new HeadSimulator().Start())
+            {
+                // the address file SimulatedHead reads, where it looks for it
+                clsSimulator.WriteAddressFile("\\ActiveSyncServer.txt");
+                clsSimulator["eHEAD_A"].Centroid = UnitsManager.Instance().ToBase(0.25, UnitsManager.Unit.eMM);
+                clsSimulator["eHEAD_B"].Centroid = UnitsManager.Instance().ToBase(-0.5, UnitsManager.Unit.eMM);
+                clsSimulator["eHEAD_B"].AngleRadians = Math.PI / 2;
+                clsSimulator["eHEAD_A"].Temperature = 18;
+                try
+                {
+                    Assert.True(clsManager.EnableSimulationMode());
+                    Assert.Equal(CommsStatus.eREADY, clsManager.CommsStatus);
+                    Assert.True(clsManager.GetPairedHeads().All(clsHead => clsHead.IsOnPAN));
+
+                    using (MachineClient clsClient = new MachineClient())
+                    {
+                        Assert.Equal("eMOVEABLE", clsSimulator["eHEAD_B"].Designation);
+                        MachineClient.Machine.PostCommand(new AcquireDataCommand(
+                            AcquireDataCommand.Data.eCENTROID | AcquireDataCommand.Data.eINCLINOMETER | AcquireDataCommand.Data.eTEMPERATURE,
+                            HeadRig.ClientId));
+                        HeadData clsData = clsClient.Next<HeadData>();
+                        MachineClient.Machine.PostCommand(new StopAcquisitionCommand(HeadRig.ClientId));
+
+                        CombinedData clsStationary = clsData.GetData(HeadDesignation.eSTATIONARY);
+                        CombinedData clsMoveable = clsData.GetData(HeadDesignation.eMOVEABLE);
+                        Assert.Equal(0.25, UnitsManager.Instance().FromBase(clsStationary.Centroid.Centroid, UnitsManager.Unit.eMM), 6);
+                        Assert.Equal(-0.5, UnitsManager.Instance().FromBase(clsMoveable.Centroid.Centroid, UnitsManager.Unit.eMM), 6);
+                        Assert.Equal(90, UnitsManager.Instance().FromBase(clsMoveable.Inclinometer.Angle, UnitsManager.Unit.eDEGREES), 6);
+                        Assert.Equal(18, UnitsManager.Instance().FromBase(clsStationary.Temperatures.External, UnitsManager.Unit.eDEGREES_C), 6);
+                    }
+                }
+                finally
+                {
+                    clsManager.DisableSimulationMode();
+                    File.Delete("\\ActiveSyncServer.txt");
+                }
+            }
+        }
+    }
+}
