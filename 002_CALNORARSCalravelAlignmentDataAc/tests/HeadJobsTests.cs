@@ -29,6 +29,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
         public static readonly MeasuringHead HeadB = new MeasuringHead(true, 0x0025CA00000012B2, long.MinValue);
         public static readonly List<CommsStatus> CommsStatuses = new List<CommsStatus>();
         public static readonly List<HeadType> UnpairedTypes = new List<HeadType>();
+        public static CommsStatus[] PairingStatuses;
         public static int AvailableHeadsChanges;
         public static Control Client;
         public static Thread ClientThread;
@@ -46,7 +47,11 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
                     SetUp();
                 }
             }
+            // other tests may have left other paths or calibration data
+            CMCPath.UserPath = Dir;
+            CMCPath.ResourcesPath = Dir;
             WaitForOperatingHeads();
+            AlignmentHeadsManager.Instance().InitInclinometerCalibration();
         }
 
         private static void SetUp()
@@ -86,9 +91,9 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
             WaitFor(() => clsManager.CommsStatus == CommsStatus.eNOT_INITIALISED);
             clsManager.EnableOperatingPAN();
             WaitForOperatingHeads();
+            lock (CommsStatuses) PairingStatuses = CommsStatuses.ToArray();
 
             WriteCalibrationFile();
-            clsManager.InitInclinometerCalibration();
 
             ManualResetEvent evtReady = new ManualResetEvent(false);
             ClientThread = new Thread(() =>
@@ -279,8 +284,8 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
             Assert.Equal(HeadRig.k_nHandheldMac, nHandheldMac);
             Assert.Equal(PAN.eOPERATING, clsManager.ActivePAN);
             Assert.Empty(clsManager.GetUnpairedHeads());
-            Assert.Contains(CommsStatus.eREADY, HeadRig.CommsStatuses);
-            Assert.Contains(CommsStatus.eNOT_INITIALISED, HeadRig.CommsStatuses);
+            Assert.Contains(CommsStatus.eREADY, HeadRig.PairingStatuses);
+            Assert.Contains(CommsStatus.eNOT_INITIALISED, HeadRig.PairingStatuses);
             Assert.True(HeadRig.AvailableHeadsChanges >= 4);
 
             AlignmentHead clsHeadA = clsManager.GetPairedHead(HeadType.eHEAD_A);
@@ -310,6 +315,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
             {
                 Assert.True(HeadRig.WaitFor(() => !clsManager.GetPairedHead(HeadType.eHEAD_B).IsOnPAN));
                 Assert.Equal(OpCodes.eNO_HEAD, clsManager.InitHeads());
+                Assert.Equal(HeadPairedStatus.ePAIRED_NOT_PRESENT, clsManager.GetPairedHead(HeadType.eHEAD_B).GetPairedStatus());
             }
             finally
             {
@@ -403,6 +409,29 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
                 MachineClient.Machine.PostCommand(new StopAcquisitionCommand(HeadRig.ClientId));
                 Assert.Equal(CentroidData.SensorState.eOK, clsData.GetData(HeadDesignation.eSTATIONARY).Centroid.Sensor);
                 Assert.Equal(CentroidData.SensorState.eOK, clsData.GetData(HeadDesignation.eMOVEABLE).Centroid.Sensor);
+            }
+        }
+
+        [Fact]
+        public void AutorangingFailsWhenNoLaserLightReachesTheSensor()
+        {
+            AlignmentHead.MaxAutorangeDistance = 5000;
+            HeadRig.HeadB.Gain = 0;
+            try
+            {
+                using (MachineClient clsClient = new MachineClient())
+                {
+                    HeadRig.Manager.GetPairedHead(HeadType.eHEAD_A).IsAutoranged = false;
+                    DoAutorangingCommand clsAutorange = new DoAutorangingCommand(UnitsManager.Instance().ToBase(500, UnitsManager.Unit.eMM), HeadRig.ClientId);
+                    MachineClient.Machine.PostCommand(clsAutorange);
+                    Assert.Equal(OpCodes.eLASER_TOO_DIM, clsClient.Response(clsAutorange).Status);
+                    Assert.False(HeadRig.Manager.GetPairedHead(HeadType.eHEAD_A).IsAutoranged);
+                    Assert.True(HeadRig.WaitFor(() => MachineClient.Machine.CurrentStateId == AcqState.eERROR));
+                }
+            }
+            finally
+            {
+                HeadRig.HeadB.Gain = 20;
             }
         }
 
