@@ -337,6 +337,12 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
             HeadRig.RecreatePairedHeads();
             Assert.Equal(OpCodes.eINVALID_CALIBRATION, clsManager.InitHeads());
             HeadRig.HeadB.IsV2 = true;
+
+            // the head paired as A answers as a B head
+            HeadRig.HeadA.IsHeadB = true;
+            HeadRig.RecreatePairedHeads();
+            Assert.Equal(OpCodes.eINTERNAL_ERROR, clsManager.InitHeads());
+            HeadRig.HeadA.IsHeadB = false;
             HeadRig.RecreatePairedHeads();
             Assert.Equal(OpCodes.eSUCCESS, clsManager.InitHeads());
         }

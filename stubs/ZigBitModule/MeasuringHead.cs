@@ -19,7 +19,6 @@ namespace Stubs.ZigBit
     public class MeasuringHead : ChildNode
     {
         private const double k_fRadius = 10000;   // inclinometer ADC counts at 1 g
-        private readonly bool m_bHeadB;
         private readonly long m_nMacAddress;
         private long m_nPanId;
         private string m_strFrameData = string.Empty;
@@ -27,7 +26,7 @@ namespace Stubs.ZigBit
 
         public MeasuringHead(bool bHeadB, long nMacAddress, long nPanId)
         {
-            m_bHeadB = bHeadB;
+            IsHeadB = bHeadB;
             m_nMacAddress = nMacAddress;
             m_nPanId = nPanId;
         }
@@ -38,6 +37,7 @@ namespace Stubs.ZigBit
         /// <summary>The head whose laser this head's sensor sees.</summary>
         public MeasuringHead Opposite { get; set; }
 
+        public bool IsHeadB { get; set; }
         public bool IsPaired { get; set; }
         public double AngleDegrees { get; set; }
         public double Centroid { get; set; }          // metres on the sensor
@@ -156,7 +156,7 @@ namespace Stubs.ZigBit
         private string Status()
         {
             return string.Format(CultureInfo.InvariantCulture, "{0}{1}{2:X16}{3}{4}{5:ddMMyy}{6}{7}{8}",
-                IsPaired ? '1' : '0', m_bHeadB ? '1' : '0', m_nPanId, LaserOn ? '1' : '0',
+                IsPaired ? '1' : '0', IsHeadB ? '1' : '0', m_nPanId, LaserOn ? '1' : '0',
                 DarkFieldSubtraction ? '1' : '0', CalibrationDate, Ver(SerialNetVersion), Ver(BitCloudVersion), IsV2 ? '1' : '0');
         }
 
@@ -174,7 +174,7 @@ namespace Stubs.ZigBit
             }
             // head B answers with its inline chip first, head A with its 45 degree chip first
             string strText = string.Empty;
-            foreach (bool bInline in new[] { m_bHeadB, !m_bHeadB })
+            foreach (bool bInline in new[] { IsHeadB, !IsHeadB })
             {
                 foreach (int nValue in Readings(bInline, fAngle))
                 {
