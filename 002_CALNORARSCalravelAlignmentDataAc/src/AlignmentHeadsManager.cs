@@ -661,7 +661,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         private void DisposeManaged()
         {
             PowerHandler.Instance().Deregister(this);
-            DisposeUtility.SafeDispose(m_lstPairedHeads);
+            m_lstPairedHeads.SafeDispose();
             m_lstPairedHeads.Clear();
 
             m_clsZigBit.ModeChanged -= OnZigBitModeChanged;
@@ -806,7 +806,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
         private void CreatePairedHeads()
         {
-            DisposeUtility.SafeDispose(m_lstPairedHeads);
+            m_lstPairedHeads.SafeDispose();
             m_lstPairedHeads.Clear();
 
             if (IsSimulating)

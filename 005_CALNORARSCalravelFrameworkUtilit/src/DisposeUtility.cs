@@ -20,7 +20,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             }
         }
 
-        public static void SafeDispose<T>(IEnumerable<T> aclsDisposables)
+        public static void SafeDispose<T>(this IEnumerable<T> aclsDisposables)
             where T : IDisposable
         {
             if (null != aclsDisposables)
