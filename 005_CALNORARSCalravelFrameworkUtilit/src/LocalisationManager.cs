@@ -307,8 +307,8 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             // Extract result
             foreach(KeyValuePair<string, string> clsResultItem in colQuery)
             {
-                // Ensure key contains enumerator type
-                if (clsResultItem.Key.Contains(typeof(T).FullName))
+                // Ensure key is of the enumerator type
+                if (clsResultItem.Key.Substring(0, clsResultItem.Key.LastIndexOf('.')) == typeof(T).FullName)
                 {
                     // Extract key value
                     // eg [e_SomeEnum].[e_SomeEnumType]

@@ -253,9 +253,9 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         {
             if (!bCondition)
             {
-                // Use a fresh stopwatch
+                // Time since the last entry, as LogMessage gives it
                 m_clsStopwatch.Stop();
-                string strMsg = CreateMsgPrefix(FilterLevel.eERROR, m_clsStopwatch.ElapsedTicks);
+                string strMsg = CreateMsgPrefix(FilterLevel.eERROR, m_clsStopwatch.ElapsedMilliseconds);
                 strMsg = strMsg.PadRight(strMsg.Length + IndentLevel * IndentSize);
 
                 Trace.Write(strMsg);
@@ -303,7 +303,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         {
             StringBuilder clsStringBuilder = new StringBuilder();
 
-            string strStackTrace = excpToLog.StackTrace.TrimStart(new char[] { ' ' });
+            string strStackTrace = (excpToLog.StackTrace ?? string.Empty).TrimStart(new char[] { ' ' });
             string strSpacePrefix = new string(' ', Log.k_nSizePrefix);
 
             if (!string.IsNullOrEmpty(strDesc))
@@ -387,7 +387,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         /// </summary>
         public void Indent()
         {
-            ++IndentLevel;
+            Interlocked.Increment(ref m_nIndentLevel);
         }
 
         /// <summary>
@@ -395,7 +395,11 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         /// </summary>
         public void Unindent()
         {
-            --IndentLevel;
+            int nIndentLevel;
+            do
+            {
+                nIndentLevel = m_nIndentLevel;
+            } while (nIndentLevel > 0 && Interlocked.CompareExchange(ref m_nIndentLevel, nIndentLevel - 1, nIndentLevel) != nIndentLevel);
         }
 
         /// <summary>
@@ -491,9 +495,12 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             {
                 try
                 {
-                    clsListener.MaxFilesize =
-                        Double.Parse(clsDataRowConfig[k_strMaxSizeAttrib].ToString(),
-                                     LocalisationManager.Instance().GetCulture());
+                    if (DataSetUtility.HasColumnData(k_strMaxSizeAttrib, clsDataRowConfig))
+                    {
+                        clsListener.MaxFilesize =
+                            Double.Parse(clsDataRowConfig[k_strMaxSizeAttrib].ToString(),
+                                         LocalisationManager.Instance().GetCulture());
+                    }
                     clsListener.OnMaxSizeBehaviour = DataSetUtility.ReadEnum(k_strOnMaxSizeAttrib, clsDataRowConfig,
                                                                              clsListener.OnMaxSizeBehaviour);
                 }
@@ -513,13 +520,14 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         private void LogMessage(FilterLevel eFilterLevel, string strDesc, params object[] aclsArgs)
         {
             // Only log message if within correct log level
-            if ((eFilterLevel & ActiveFilterLevel) == eFilterLevel)
+            if ((eFilterLevel & ActiveFilterLevel) != 0)
             {
                 try
                 {
                     // Frame the message
                     m_clsStopwatch.Stop();
                     string strPrefix = CreateMsgPrefix(eFilterLevel, m_clsStopwatch.ElapsedMilliseconds);
+                    strPrefix = strPrefix.PadRight(strPrefix.Length + IndentLevel * IndentSize);
                     string strMsg;
 
                     // If we have additional data reference in the log message, substitute it
@@ -746,9 +754,9 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         /// </summary>
         private void TruncateLogFile()
         {
+            string strLogFnm = m_clsLogFileStream.Name;
             try
             {
-                string strLogFnm = m_clsLogFileStream.Name;
                 string strTempFnm = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(strLogFnm), "tmp" + System.IO.Path.GetFileName(strLogFnm));
 
                 using (System.IO.FileStream f = new System.IO.FileStream(strTempFnm, System.IO.FileMode.Create, System.IO.FileAccess.Write))
@@ -776,6 +784,11 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             }
             catch
             {
+                // Keep logging to the file, truncated or not
+                if (m_clsLogFileStream == null)
+                {
+                    CreateStreamWriter(strLogFnm);
+                }
             }
         }
         #endregion

@@ -92,7 +92,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             if( m_nPercentage != nPercentage )
             {
               m_nPercentage = nPercentage;
-              OnProgress( this );
+              OnProgress?.Invoke( this );
             }
           };
         }
@@ -124,7 +124,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             if( m_strText != value )
             {
               m_strText = value;
-              OnProgress( this );
+              OnProgress?.Invoke( this );
             }
           };
         }
@@ -159,7 +159,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
               if( m_eStatus != Status.eDONE )
               {
                 m_eStatus = value;
-                OnAbort( this );
+                OnAbort?.Invoke( this );
               }
               break;
 
@@ -167,7 +167,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
               if( m_eStatus != Status.eABORTED )
               {
                 m_eStatus = value;
-                OnDone( this );
+                OnDone?.Invoke( this );
               }
               break;
             }
@@ -228,21 +228,18 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
       get
       {
         int nSum = 0;
-        int nCount;
-        lock( this )
+        int nCount = 0;
+        // Values are read outside this lock: a value raises its events inside its own lock
+        foreach( Value Item in List )
         {
-          nCount = 0;
-          foreach( Value Item in m_lstValues )
-          {
-            nSum += Item.Percentage;
-            nCount++;
-          }
+          nSum += Item.Percentage;
+          nCount++;
+        }
 
-          if( nCount > 0 )
-          {
-            nSum /= nCount;
-          }
-        };
+        if( nCount > 0 )
+        {
+          nSum /= nCount;
+        }
         return nSum;
       }
     }
@@ -265,14 +262,11 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
       get
       {
         string strResult = String.Empty;
-        lock( this )
+        Value Item = List.FindLast( (Value clsI) => true );
+        if( Item != null )
         {
-          Value Item = m_lstValues.FindLast( (Value clsI) => true );
-          if( Item != null )
-          {
-            strResult = Item.Text;
-          }
-        };
+          strResult = Item.Text;
+        }
         return strResult;
       }
     }
@@ -282,68 +276,65 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
       get
       {
         Status eResult;
-        lock( this )
+        bool bAllDone = true;
+        bool bAtleastOneIsStarted = false;
+        foreach( Value Item in List )
         {
-          bool bAllDone = true;
-          bool bAtleastOneIsStarted = false;
-          foreach( Value Item in m_lstValues )
+          switch( Item.State )
           {
-            switch( Item.State )
-            {
-            case Status.eDONE:
-              break;
+          case Status.eDONE:
+            break;
 
-            case Status.eABORTED:
-              eResult = Status.eABORTED;
-              return eResult;
-
-            case Status.eSTARTED:
-              bAllDone = false;
-              bAtleastOneIsStarted = true;
-              break;
-
-            case Status.eNOT_STARTED:
-              bAllDone = false;
-              break;
-
-            default:
-              Log.Instance().Err( "Invalid state: {0}", Item.State );
-              break;
-            }
-          }
-
-          if( bAllDone )
-          {
-            eResult = Status.eDONE;
+          case Status.eABORTED:
+            eResult = Status.eABORTED;
             return eResult;
+
+          case Status.eSTARTED:
+            bAllDone = false;
+            bAtleastOneIsStarted = true;
+            break;
+
+          case Status.eNOT_STARTED:
+            bAllDone = false;
+            break;
+
+          default:
+            Log.Instance().Err( "Invalid state: {0}", Item.State );
+            break;
           }
-          else if( bAtleastOneIsStarted )
-          {
-            eResult = Status.eSTARTED;
-            return eResult;
-          }
-          else
-          {
-            eResult = Status.eNOT_STARTED;
-            return eResult;
-          }
-        };
+        }
+
+        if( bAllDone )
+        {
+          eResult = Status.eDONE;
+          return eResult;
+        }
+        else if( bAtleastOneIsStarted )
+        {
+          eResult = Status.eSTARTED;
+          return eResult;
+        }
+        else
+        {
+          eResult = Status.eNOT_STARTED;
+          return eResult;
+        }
       }
     }
 
     private void DoProgress( Value clsCaller )
     {
-      OnProgress( clsCaller );
+      OnProgress?.Invoke( clsCaller );
     }
 
     private void DoDone( Value clsCaller )
     {
-      OnDone( clsCaller );
+      OnDone?.Invoke( clsCaller );
     }
 
     private void DoAborted( Value clsCaller )
     {
-      OnAbort( clsCaller );
+      OnAbort?.Invoke( clsCaller );
     }
 
     private List<Value> m_lstValues;

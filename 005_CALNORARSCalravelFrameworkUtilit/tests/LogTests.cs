@@ -103,10 +103,12 @@ namespace CALNORA.RS.Calravel.Framework.Utilities.Tests
                 Log.Instance().Err(clsException, "Failed to parse {0}", "reply");
                 Log.Instance().Err(clsException);
             }
+            Log.Instance().Err(new InvalidOperationException("never thrown"));
 
             string strText = Close(strLogFile);
             Assert.Contains("Failed to parse reply", strText);
             Assert.Equal(2, strText.Split(new[] { "bad {json} value" }, StringSplitOptions.None).Length - 1);
+            Assert.Contains("never thrown", strText);
         }
     }
 }

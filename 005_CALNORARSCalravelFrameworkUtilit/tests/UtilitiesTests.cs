@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Security.Cryptography;
+using System.Threading;
 using Xunit;
 
 namespace CALNORA.RS.Calravel.Framework.Utilities.Tests
@@ -143,6 +144,43 @@ namespace CALNORA.RS.Calravel.Framework.Utilities.Tests
 
             clsProgress.List.Clear();
             Assert.Equal(2, clsProgress.List.Count);
+        }
+
+        [Fact]
+        public void ProgressValuesWithoutSubscribersRaiseNothing()
+        {
+            Progress.Value clsNamed = new Progress.Value("copy");
+            clsNamed.Percentage = 10;
+            clsNamed.Text = "copying";
+            clsNamed.State = Progress.Status.eDONE;
+
+            Progress clsProgress = new Progress();
+            Progress.Value clsAttached = new Progress.Value(clsProgress);
+            clsAttached.Percentage = 20;
+            clsAttached.Text = "copying";
+            clsAttached.State = Progress.Status.eABORTED;
+            Assert.Equal(Progress.Status.eABORTED, clsProgress.State);
+        }
+
+        [Fact]
+        public void ProgressTotalIsReadFromAHandlerWhileAnotherThreadReadsIt()
+        {
+            Progress clsProgress = new Progress();
+            Progress.Value clsValue = new Progress.Value(clsProgress);
+            int nTotal = -1;
+            clsProgress.OnProgress += clsCaller =>
+            {
+                // Another thread reads the total while this one holds the value
+                Thread clsReader = new Thread(() => { int nRead = clsProgress.Percentage; }) { IsBackground = true };
+                clsReader.Start();
+                Thread.Sleep(200);
+                nTotal = clsProgress.Percentage;
+            };
+
+            Thread clsWriter = new Thread(() => clsValue.Percentage = 40) { IsBackground = true };
+            clsWriter.Start();
+            Assert.True(clsWriter.Join(5000), "deadlock");
+            Assert.Equal(40, nTotal);
         }
     }
 }
