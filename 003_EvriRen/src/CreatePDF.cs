@@ -652,7 +652,7 @@ namespace EvriRen
 			if (!skipped)
 			{
 				string card4 = createTickOrCross(
-					GetRegKey("PDF_SOFTFOOT_BEFORE4_TOL"), 2);
+					GetRegKey("PDF_SOFTFOOT_BEFORE4_TOL"), 1);
 
 				drawImage(pageOne, imagePath + card4,
 					SOFT_FOOT_BEFORE4_TOT_X, SOFT_FOOT_BEFORE4_TOT_Y,

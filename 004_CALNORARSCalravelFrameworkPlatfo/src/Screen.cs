@@ -24,8 +24,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform
                     bool bUseDefaultSK = false ;
                     try
                     {
-                        RegistryKey RKScreenInfo = Registry.CurrentUser.OpenSubKey( @"Software\CMCCalravel\Framework\Screen" ) ;
-                    
+                        using( RegistryKey RKScreenInfo = Registry.CurrentUser.OpenSubKey( @"Software\CMCCalravel\Framework\Screen" ) )
                         if( null != RKScreenInfo && RKScreenInfo.ValueCount >= 2 )
                         {
                             bool bWidthFound = false ;

@@ -356,12 +356,14 @@ Partial Public Class Device
          ' again. Extra new children do not matter. It gives up after 60000 ms.
          Do
             Thread.Sleep(100)
-            For Each child As Integer In oldChildren
-               lostChild = Not m_anChildNodes.Contains(child)
-               If lostChild Then
-                  Exit For
-               End If
-            Next child
+            SyncLock m_anChildNodes
+               For Each child As Integer In oldChildren
+                  lostChild = Not m_anChildNodes.Contains(child)
+                  If lostChild Then
+                     Exit For
+                  End If
+               Next child
+            End SyncLock
          Loop Until lostChild = False OrElse swTimeout.ElapsedMilliseconds >= 60000
 
          If lostChild Then
@@ -969,6 +971,10 @@ Partial Public Class Device
                ' For initialisation commands set back to initialising; all others expect
                ' to be ready
                Me.CommsMode = eSavedMode
+               ' A reply left by a timeout or failed write must not answer the next command
+               SyncLock m_clsResponseDataLock
+                  m_astrResponse.Clear()
+               End SyncLock
 
             End Try
          Else
@@ -1657,13 +1663,15 @@ Partial Public Class Device
                                          ", Timeout:", nTimeout.ToString))
 
       strLogMsg.AppendLine("Command Response Buffer:")
-      If m_astrResponse.Count > 0 Then
-         For Each strLine As String In m_astrResponse
-            strLogMsg.AppendLine(strLine)
-         Next
-      Else
-         strLogMsg.AppendLine("empty")
-      End If
+      SyncLock m_clsResponseDataLock
+         If m_astrResponse.Count > 0 Then
+            For Each strLine As String In m_astrResponse
+               strLogMsg.AppendLine(strLine)
+            Next
+         Else
+            strLogMsg.AppendLine("empty")
+         End If
+      End SyncLock
 
       strLogMsg.AppendLine("Fw Update Response Buffer:")
       If m_abyFwUpdateResponseData.Count > 0 Then
