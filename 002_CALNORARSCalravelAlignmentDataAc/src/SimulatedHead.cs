@@ -218,7 +218,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             try
             {
                 strRx = m_clsTcpComms.Transact("?Centroid: " + GetTypeOfHead().ToString());
-                double fCentroid = Convert.ToDouble(strRx);
+                double fCentroid = double.Parse(strRx);   // null (no reply) throws, unlike Convert.ToDouble
                 CentroidData clsCentroidData = new CentroidData(this.Designation);
                 clsCentroidData.Centroid = fCentroid;
                 rclsResponseData = clsCentroidData;
@@ -297,7 +297,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             {
                 // Ask for temperature
                 strRx = m_clsTcpComms.Transact("?Temperature: " + GetTypeOfHead().ToString());
-                rfExternal = Convert.ToDouble(strRx);
+                rfExternal = double.Parse(strRx);   // null (no reply) throws, unlike Convert.ToDouble
                 rfInternal = rfExternal + 1.33;
                 rfInternal = UnitsManager.Instance().ToBase(rfInternal, UnitsManager.Unit.eDEGREES_C);
                 rfExternal = UnitsManager.Instance().ToBase(rfExternal, UnitsManager.Unit.eDEGREES_C);

@@ -37,11 +37,14 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
                     using (MachineClient clsClient = new MachineClient())
                     {
                         Assert.Equal("eMOVEABLE", clsSimulator["eHEAD_B"].Designation);
+                        AlignmentHead.CheckBatteryStateNextCmd();   // checked now, so not again in this test
                         MachineClient.Machine.PostCommand(new AcquireDataCommand(
                             AcquireDataCommand.Data.eCENTROID | AcquireDataCommand.Data.eINCLINOMETER | AcquireDataCommand.Data.eTEMPERATURE,
                             HeadRig.ClientId));
                         HeadData clsData = clsClient.Next<HeadData>();
-                        MachineClient.Machine.PostCommand(new StopAcquisitionCommand(HeadRig.ClientId));
+                        StopAcquisitionCommand clsStop = new StopAcquisitionCommand(HeadRig.ClientId);
+                        MachineClient.Machine.PostCommand(clsStop);
+                        Assert.Equal(OpCodes.eSUCCESS, clsClient.Response(clsStop).Status);
 
                         CombinedData clsStationary = clsData.GetData(HeadDesignation.eSTATIONARY);
                         CombinedData clsMoveable = clsData.GetData(HeadDesignation.eMOVEABLE);
@@ -49,6 +52,22 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
                         Assert.Equal(-0.5, UnitsManager.Instance().FromBase(clsMoveable.Centroid.Centroid, UnitsManager.Unit.eMM), 6);
                         Assert.Equal(90, UnitsManager.Instance().FromBase(clsMoveable.Inclinometer.Angle, UnitsManager.Unit.eDEGREES), 6);
                         Assert.Equal(18, UnitsManager.Instance().FromBase(clsStationary.Temperatures.External, UnitsManager.Unit.eDEGREES_C), 6);
+
+                        // with the link to the simulator lost, a centroid or temperature read is a comms error, not a reading of 0
+                        foreach (AcquireDataCommand.Data eData in new[] { AcquireDataCommand.Data.eCENTROID, AcquireDataCommand.Data.eTEMPERATURE })
+                        {
+                            clsSimulator.DropConnections();
+                            AcquireDataCommand clsAcquire = new AcquireDataCommand(eData, HeadRig.ClientId);
+                            MachineClient.Machine.PostCommand(clsAcquire);
+                            object clsEvent = clsClient.Next<object>(evt => evt is HeadData ||
+                                (evt is CommandResponseEvent<OpCodes> && ((CommandResponseEvent<OpCodes>)evt).SourceCommand == clsAcquire));
+                            Assert.Equal(OpCodes.eCOMMS_ERROR, Assert.IsType<CommandResponseEvent<OpCodes>>(clsEvent).Status);
+
+                            // reinit connects the heads again
+                            AcquisitionState clsBefore = MachineClient.Machine.CurrentState;
+                            MachineClient.Machine.Reinit();
+                            Assert.True(HeadRig.WaitFor(() => MachineClient.Machine.CurrentState != clsBefore && MachineClient.Machine.CurrentStateId == AcqState.eIDLE));
+                        }
                     }
                 }
                 finally

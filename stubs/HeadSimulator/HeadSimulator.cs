@@ -2,7 +2,8 @@
 // itself is not in the first commit. Each message is a 4-byte big-endian length and UTF-8 text.
 // "!Type: <head>" and "!Designation: <designation>" are noted, "?Battery:", "?Centroid:",
 // "?Inclinometer:" (answered "x+y", the angle being Atan2(y, x)) and "?Temperature:" are answered
-// from a small model of each head that a test or the example sets. Start it in-process with
+// from a small model of each head that a test or the example sets. DropConnections() closes the
+// heads' connections (the simulator keeps listening), as a lost link does. Start it in-process with
 // new HeadSimulator().Start(), or run HeadSimulator.exe [port].
 using System;
 using System.Collections.Generic;
@@ -29,6 +30,7 @@ namespace Stubs.HeadSimulator
     {
         private readonly TcpListener m_clsListener;
         private readonly Dictionary<string, SimulatedHeadState> m_mapHeads = new Dictionary<string, SimulatedHeadState>();
+        private readonly List<TcpClient> m_lstClients = new List<TcpClient>();
 
         public HeadSimulator(int nPort = 0)
         {
@@ -70,6 +72,23 @@ namespace Stubs.HeadSimulator
             File.WriteAllText(strPath, Address + Environment.NewLine);
         }
 
+        /// <summary>Closes every connection accepted so far, as a lost link does; new ones are still accepted.</summary>
+        public void DropConnections()
+        {
+            lock (m_lstClients)
+            {
+                foreach (TcpClient clsClient in m_lstClients)
+                {
+                    Socket clsSocket = clsClient.Client;   // null once the head has closed it
+                    try { if (clsSocket != null) clsSocket.Shutdown(SocketShutdown.Both); }
+                    catch (SocketException) { }
+                    catch (ObjectDisposedException) { }
+                    clsClient.Close();
+                }
+                m_lstClients.Clear();
+            }
+        }
+
         public void Dispose()
         {
             m_clsListener.Stop();
@@ -82,6 +101,7 @@ namespace Stubs.HeadSimulator
                 while (true)
                 {
                     TcpClient clsClient = m_clsListener.AcceptTcpClient();
+                    lock (m_lstClients) m_lstClients.Add(clsClient);
                     new Thread(() => Serve(clsClient)) { IsBackground = true }.Start();
                 }
             }
@@ -117,6 +137,7 @@ namespace Stubs.HeadSimulator
                     }
                 }
                 catch (IOException) { }
+                catch (ObjectDisposedException) { }
             }
         }
 
