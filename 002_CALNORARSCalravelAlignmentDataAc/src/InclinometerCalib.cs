@@ -165,7 +165,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         }
 
         /// <summary>
-        /// True if this chip has temperature adjustment data recorded
+        /// True if this chip has temperature adjustment data recorded over a range of temperatures
         /// </summary>
         public bool HasTempAdjustData
         {
@@ -173,7 +173,8 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             {
                 HeadPairInclinometerCalib clsMachineCalib = InclinometerCalibMgr.Instance().GetCalibData();
                 return (!clsMachineCalib.CalibFileHeader.IsCalibTempNull() && 
-                        null != m_astcTempOffsets && 0 != m_astcTempOffsets.Length);
+                        null != m_astcTempOffsets && 0 != m_astcTempOffsets.Length &&
+                        m_astcTempOffsets[0].Temp != m_astcTempOffsets[m_astcTempOffsets.Length - 1].Temp);
             }
         }
 

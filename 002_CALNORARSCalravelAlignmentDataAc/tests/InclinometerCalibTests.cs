@@ -93,6 +93,16 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
             Assert.Equal(Reading(30).Y + 25, stcAdjusted.Y, 9);
             // Head B has no offsets: its readings stay
             Assert.Equal(Reading(30).X, clsCalib.AdjustForTemp(HeadType.eHEAD_B, ChipOrientation.eINLINE, Reading(30), 25).X, 9);
+
+            // A single offset row for head B gives no change per degree: its readings stay too
+            clsDoc.Root.Add(new XElement("TempOffsets", new XElement("HeadType", "eHEAD_B"), new XElement("Temp", "10"),
+                new XElement("XOffset", "200"), new XElement("YOffset", "-100")));
+            clsDoc.Save(strFile);
+            clsCalib.Clear();
+            Assert.True(clsCalib.InitFromFile(strDir, k_nAddrA, k_nAddrB));
+            stcAdjusted = clsCalib.AdjustForTemp(HeadType.eHEAD_B, ChipOrientation.eINLINE, Reading(30), 25);
+            Assert.Equal(Reading(30).X, stcAdjusted.X, 9);
+            Assert.Equal(Reading(30).Y, stcAdjusted.Y, 9);
         }
 
         [Fact]
