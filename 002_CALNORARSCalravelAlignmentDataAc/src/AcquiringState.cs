@@ -85,7 +85,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 rclsData = clsData as CombinedData;
             }
 
-            return (eOpCodes == OpCodes.eSUCCESS);
+            return (rclsData != null);
         }
         /// <summary>
         /// Stop any acquisition and change to another specified state
