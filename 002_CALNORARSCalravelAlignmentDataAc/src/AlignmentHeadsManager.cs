@@ -190,6 +190,8 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             if (m_bCheckExtendedAddress)
             {
                 m_bCheckExtendedAddress = false;
+                // The network is up again after any power-up: later comms failures are recovered
+                m_evtPowerHandler.Reset();
 
                 if (m_clsZigBit.IsExtendedAddressValid())
                 {

@@ -651,15 +651,18 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Tests
                 HeadRig.WaitForOperatingHeads();
                 Assert.Contains(CommsStatus.eNOT_INITIALISED, HeadRig.CommsStatuses);
 
-                // just after a resume the restarted network is left to come up
-                Assert.Equal(OpCodes.eSUCCESS, clsManager.PerformCommsRecovery());
-                Assert.Empty(lstRecovery);
-
-                // otherwise the module is recovered and waits for its heads to rejoin
+                // once the restarted network is up, a comms failure is recovered: the module is
+                // recovered and waits for its heads to rejoin
                 Assert.Equal(OpCodes.eSUCCESS, clsManager.PerformCommsRecovery());
                 Assert.Equal(new[] { "initiated", "complete" }, lstRecovery);
                 Assert.True(clsManager.GetPairedHeads().All(clsHead => clsHead.IsOnPAN));
                 Assert.Equal(OpCodes.eSUCCESS, clsManager.InitHeads());
+
+                // just after a resume the restarting network is left to come up
+                PowerNotifications.DevicePower.Resume();
+                Assert.Equal(OpCodes.eSUCCESS, clsManager.PerformCommsRecovery());
+                Assert.Equal(2, lstRecovery.Count);
+                HeadRig.WaitForOperatingHeads();
             }
             finally
             {
