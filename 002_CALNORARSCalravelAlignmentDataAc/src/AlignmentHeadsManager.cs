@@ -233,7 +233,8 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 CommsStatus = CommsStatus.eREADY;
             }
 
-            if (m_bCheckVersion)
+            // Not while the module is being shut down for a restore or failure above
+            if (m_bCheckVersion && CommsStatus == CommsStatus.eREADY)
             {
                 Log.Instance().Info("Check wireless firmware version");
                 m_clsZigBit.QueryVersion();
