@@ -100,8 +100,9 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition {
                 return;
             }
             if (evtCmdResponse.Data is HeadData) {
-                if (headDataEventHandler != null) {
-                    headDataEventHandler(evtCmdResponse, new AlignmentEventArgs<HeadData>(evtCmdResponse.Data as HeadData));
+                AlignmentEventHandler<AlignmentEventArgs<HeadData>> headDataHandler = headDataEventHandler;
+                if (headDataHandler != null) {
+                    headDataHandler(evtCmdResponse, new AlignmentEventArgs<HeadData>(evtCmdResponse.Data as HeadData));
                     return;
                 }
             }
@@ -112,15 +113,17 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition {
 
         private void OnGenericAcquisitionEvent(AcquisitionEvent evtAcqEvt) {
             Log.Instance().Info("AlignmentStateMachine.OnGenericAcquisitionEvent");
-            if (acquisitionEventHandler != null) {
-                acquisitionEventHandler(evtAcqEvt);
+            AcquisitionEventHandler acquisitionHandler = acquisitionEventHandler;
+            if (acquisitionHandler != null) {
+                acquisitionHandler(evtAcqEvt);
             }
         }
         
         private void OnAlignmentStateMachineErrorEvent(ErrorEvent<OpCodes> evtError) {
             Log.Instance().Info("AlignmentStateMachine.OnAlignmentStateMachineErrorEvent");
-            if (errorEventHandler != null) {
-                errorEventHandler(evtError);
+            AlignmentErrorEventHandler errorHandler = errorEventHandler;
+            if (errorHandler != null) {
+                errorHandler(evtError);
             }
         }
     }
