@@ -166,6 +166,8 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             // Stop any active acquisition process
             StopAcquisition();
+            m_clsStopAcqEvent.Close();
+            m_clsAcqStoppedEvent.Close();
         }
         #endregion
         #region AcquisitionState OVERRIDES

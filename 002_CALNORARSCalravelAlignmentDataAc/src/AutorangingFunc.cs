@@ -206,6 +206,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 // Serious Error...get out of here...
                 if (OpCodes.eSUCCESS != eOpCode)
                 {
+                    m_headLaser.SwitchLaser(SwitchState.eOFF);
                     break;
                 }
 

@@ -76,7 +76,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             if (clsCompareTo is InclinometerADCReadings)
             {
                 InclinometerADCReadings clsReadings = (InclinometerADCReadings)clsCompareTo;
-                if (m_fX == clsReadings.m_fX && m_fY == clsReadings.m_fY)
+                if (m_fX == clsReadings.m_fX && m_fY == clsReadings.m_fY && m_fZ == clsReadings.m_fZ)
                 {
                     return true;
                 }
@@ -105,7 +105,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         /// </summary>
         public static bool operator ==(InclinometerADCReadings stcLeft, InclinometerADCReadings stcRight)
         {
-            return (stcLeft.m_fX == stcRight.m_fX && stcLeft.m_fY == stcRight.m_fY);
+            return (stcLeft.m_fX == stcRight.m_fX && stcLeft.m_fY == stcRight.m_fY && stcLeft.m_fZ == stcRight.m_fZ);
         }
 
         /// <summary>

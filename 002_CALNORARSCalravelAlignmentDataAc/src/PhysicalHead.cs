@@ -644,6 +644,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             base.DisposeManaged();
             m_clsZigBit.DataReceived -= new EventHandler<DataEventArgs>(OnDataReceived);
+            m_clsDataEvent.Close();
         }
 
         protected override OpCodes GetBatteryVoltage(ref double rfBatteryVoltage)
@@ -1295,6 +1296,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             return (char)((nSum % ('~' - ' ' + 1)) + ' ');
         }
 
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         private static uint GetCmdSequenceNo()
         {
             if (c_nCmdSequenceNo == uint.MaxValue)
