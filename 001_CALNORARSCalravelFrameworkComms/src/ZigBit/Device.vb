@@ -77,7 +77,7 @@ Partial Public Class Device
    '''
    Public Sub New()
       ' Register for power notifications
-      PowerHandler.Instance().Register(DirectCast(Me, IPowerNotify))
+      PowerHandler.Instance().Register(Me)
    End Sub
 
 #End Region
@@ -91,7 +91,7 @@ Partial Public Class Device
    Public Sub Dispose() Implements IDisposable.Dispose
       ' This only deregisters from power notifications. The serial port is closed only by the
       ' Shutdown path.
-      PowerHandler.Instance().Deregister(DirectCast(Me, IPowerNotify))
+      PowerHandler.Instance().Deregister(Me)
    End Sub
 
 #End Region
@@ -332,7 +332,7 @@ Partial Public Class Device
       Dim nChannelMask As Integer = Me.ChannelMask
 
       ' Do module startup
-      Me.ChannelMask = CInt(1 << Me.ActiveChannel)
+      Me.ChannelMask = 1 << Me.ActiveChannel
       ' The mask has just been narrowed to the active channel only. For example, channel 15 gives
       ' 1 << 15 = 32768, so the module rejoins on the channel it was using. DoInit rebuilds the
       ' serial port and resets the module, and the user's mask is restored straight after.
