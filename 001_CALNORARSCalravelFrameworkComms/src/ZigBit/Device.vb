@@ -1781,7 +1781,6 @@ Partial Public Class Device
          ' discarding empty lines in the list
             astrChildAddr = strChildNodes.Split(","c) _
                  .Where(Function(strLine) strLine.Length > 0) _
-                 .Select(Function(strLine) strLine) _
                  .ToArray()
 
          ' For example, "0001,0002" gives two entries. An empty reply gives none, and the list
@@ -2224,7 +2223,6 @@ Partial Public Class Device
       ' Widths are fixed here. The channel mask uses 8 hex digits, the extended address and PAN ID
       ' 16, and the short address 4; for example, short address 0x12 makes "+WSRC=0012".
       Dim strValue As String
-      Dim strATCmd As String
 
       Select Case eParam
          Case InitCommand.Parameter.ePARAM_CHAN_MASK
@@ -2255,9 +2253,7 @@ Partial Public Class Device
       End Select
 
       ' ePARAM_NONE gives an empty value, which leaves commands without a placeholder unchanged.
-      strATCmd = String.Format(CultureInfo.InvariantCulture, strCmd, strValue)
-
-      Return strATCmd
+      Return String.Format(CultureInfo.InvariantCulture, strCmd, strValue)
 
    End Function
 
