@@ -1,7 +1,6 @@
 using System;
 using OpenNETCF;
 using System.Collections.Generic;
-using OpenNETCF;
 
 namespace CALNORA.RS.Calravel.Framework.Utilities
 {
