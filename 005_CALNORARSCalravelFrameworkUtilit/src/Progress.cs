@@ -275,7 +275,6 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
     {
       get
       {
-        Status eResult;
         bool bAllDone = true;
         bool bAtleastOneIsStarted = false;
         foreach( Value Item in List )
@@ -286,8 +285,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             break;
 
           case Status.eABORTED:
-            eResult = Status.eABORTED;
-            return eResult;
+            return Status.eABORTED;
 
           case Status.eSTARTED:
             bAllDone = false;
@@ -306,18 +304,15 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
 
         if( bAllDone )
         {
-          eResult = Status.eDONE;
-          return eResult;
+          return Status.eDONE;
         }
         else if( bAtleastOneIsStarted )
         {
-          eResult = Status.eSTARTED;
-          return eResult;
+          return Status.eSTARTED;
         }
         else
         {
-          eResult = Status.eNOT_STARTED;
-          return eResult;
+          return Status.eNOT_STARTED;
         }
       }
     }
