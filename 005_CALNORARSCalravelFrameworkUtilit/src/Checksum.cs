@@ -19,9 +19,9 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
                 dsResults.Locale = CultureInfo.InvariantCulture;
                 dsResults.ReadXml(strFilename);
 
-                for (int iRow = 0; iRow < dsResults.Tables.Count && bRet == false; ++iRow)
+                for (int iTable = 0; iTable < dsResults.Tables.Count && bRet == false; ++iTable)
                 {
-                    foreach (DataRow drRow in dsResults.Tables[iRow].Rows)
+                    foreach (DataRow drRow in dsResults.Tables[iTable].Rows)
                     {
                         if (DataSetUtility.HasColumnData(strChecksumAttrib, drRow))
                         {
