@@ -128,14 +128,14 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
             rsChecksum[strChecksumAttrib] = string.Empty;
 
             Byte[] inArr;
-            UnicodeEncoding strUni = new UnicodeEncoding();
-            inArr = strUni.GetBytes(dbPlainText.GetXml() + strSecretHashVal);
+            UnicodeEncoding clsUnicode = new UnicodeEncoding();
+            inArr = clsUnicode.GetBytes(dbPlainText.GetXml() + strSecretHashVal);
 
             byte[] HashVal;
-            using (MemoryStream dInputElement = new MemoryStream(inArr))
+            using (MemoryStream msInput = new MemoryStream(inArr))
             using (var hashAlg = new SHA1Managed())
             {
-                HashVal = hashAlg.ComputeHash(dInputElement);
+                HashVal = hashAlg.ComputeHash(msInput);
             }
 
             if (!FixedTimeEquals(ChecksumRef, HashVal))
