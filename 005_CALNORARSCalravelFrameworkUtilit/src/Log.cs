@@ -581,14 +581,14 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
         /// </para>
         /// </summary>
         /// <param name="eFilterLevel">Message filter level</param>
-        /// <param name="nElapsedTicks">Elapsed milliseconds timer</param>
+        /// <param name="nElapsedMilliseconds">Elapsed milliseconds timer</param>
         /// <returns>Log message</returns>
-        private string CreateMsgPrefix(FilterLevel eFilterLevel, long nElapsedTicks)
+        private string CreateMsgPrefix(FilterLevel eFilterLevel, long nElapsedMilliseconds)
         {
             return (String.Format("{0} 0x{1:X} ({2})",
                                   eFilterLevel.ToString().PadRight("eWARNING  ".Length),
                                   Thread.CurrentThread.ManagedThreadId,
-                                  nElapsedTicks)).
+                                  nElapsedMilliseconds)).
 
                         PadRight(k_nSizePrefix) + ":";
         }
