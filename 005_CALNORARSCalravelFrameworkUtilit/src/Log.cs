@@ -181,27 +181,27 @@ namespace CALNORA.RS.Calravel.Framework.Utilities
                     foreach (DataRow clsDataRowConfig in clsDataTableConfig.Rows)
                     {
                         // Iterate all columns checking for log setting tags
-                        foreach (DataColumn clsDataColumnTextWriter in clsDataTableConfig.Columns)
+                        foreach (DataColumn clsDataColumnConfig in clsDataTableConfig.Columns)
                         {
-                            if (clsDataColumnTextWriter.ColumnName == k_strFilterLevelTag)
+                            if (clsDataColumnConfig.ColumnName == k_strFilterLevelTag)
                             {
                                 // Set the filter level
-                                SetFilterLevel(clsDataRowConfig[clsDataColumnTextWriter].ToString());
+                                SetFilterLevel(clsDataRowConfig[clsDataColumnConfig].ToString());
                             }
-                            else if (clsDataColumnTextWriter.ColumnName == k_strAutoFlushTag)
+                            else if (clsDataColumnConfig.ColumnName == k_strAutoFlushTag)
                             {
                                 // Set auto flush enabled/disable
-                                SetAutoFlush(clsDataRowConfig[clsDataColumnTextWriter].ToString());
+                                SetAutoFlush(clsDataRowConfig[clsDataColumnConfig].ToString());
                             }
-                            else if (clsDataColumnTextWriter.ColumnName == k_strIndentSizeTag)
+                            else if (clsDataColumnConfig.ColumnName == k_strIndentSizeTag)
                             {
                                 // Set indent size
-                                SetIndentSize(clsDataRowConfig[clsDataColumnTextWriter].ToString());
+                                SetIndentSize(clsDataRowConfig[clsDataColumnConfig].ToString());
                             }
-                            else if (clsDataColumnTextWriter.ColumnName == k_strTextWriterTag ||
-                                     clsDataColumnTextWriter.ColumnName == DataSetUtility.PostfixTagVal(k_strTextWriterTag))
+                            else if (clsDataColumnConfig.ColumnName == k_strTextWriterTag ||
+                                     clsDataColumnConfig.ColumnName == DataSetUtility.PostfixTagVal(k_strTextWriterTag))
                             {
-                                AddTextWriterListener(clsDataRowConfig, clsDataColumnTextWriter);
+                                AddTextWriterListener(clsDataRowConfig, clsDataColumnConfig);
                             }
                         }
                     }
