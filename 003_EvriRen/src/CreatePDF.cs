@@ -255,32 +255,32 @@ namespace EvriRen
 
 			drawText(pageTwo, GetRegKey("PDF_RES_TEXT1"),
 				CreatePDF.BLACK_TEXT, RES_TEXT_1_X,
-				490, CreatePDF.SMALL_FONT,
+				RES_TEXT_1_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_RES_TEXT3"),
 				CreatePDF.BLACK_TEXT, AS_FOUND_1_TEXT_X,
-				490, CreatePDF.SMALL_FONT,
+				AS_FOUND_TEXT_1_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_RES_TEXT4"),
 				CreatePDF.BLACK_TEXT, AS_CORRECTED_1_X,
-				490, CreatePDF.SMALL_FONT,
+				AS_CORRECTED_1_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_RES_TEXT2"),
 				CreatePDF.BLACK_TEXT, VERTICAL_X,
-				620, CreatePDF.SMALL_FONT,
+				VERTICAL_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_RES_TEXT3"),
 				CreatePDF.BLACK_TEXT, AS_FOUND_2_TEXT_X,
-				620, CreatePDF.SMALL_FONT,
+				AS_FOUND_TEXT_2_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_RES_TEXT4"),
 				CreatePDF.BLACK_TEXT, AS_CORRECTED_2_X,
-				620, CreatePDF.SMALL_FONT,
+				AS_CORRECTED_2_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_INSP_ANGLE_SIDE"),
@@ -320,22 +320,22 @@ namespace EvriRen
 			//REINSP
 			drawText(pageTwo, GetRegKey("PDF_REINSP_ANGLE_SIDE"),
 				CreatePDF.BLACK_TEXT, REINSP_ANGLE_SIDE_X,
-				525, CreatePDF.SMALL_FONT,
+				REINSP_ANGLE_SIDE_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_UNIT_ANGLE"),
 				CreatePDF.BLACK_TEXT, REINSP_UNIT_ANGLE_X,
-				540, CreatePDF.TINY_FONT,
+				REINSP_UNIT_ANGLE_Y, CreatePDF.TINY_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_REINSP_MOVE_SIDE"),
 				CreatePDF.BLACK_TEXT, REINSP_MOVE_SIDE_X,
-				565, CreatePDF.SMALL_FONT,
+				REINSP_MOVE_SIDE_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_UNIT_MOVE"),
 				CreatePDF.BLACK_TEXT, REINSP_UNIT_MOVE_X,
-				577, CreatePDF.TINY_FONT,
+				REINSP_UNIT_MOVE_Y, CreatePDF.TINY_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			if (GetRegKey("CORRECTION_PERFORMED") == "1")
@@ -436,15 +436,15 @@ namespace EvriRen
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_SIGNATUREDATE"),
-				CreatePDF.BLACK_TEXT, 50,
-				770, CreatePDF.SMALL_FONT,
+				CreatePDF.BLACK_TEXT, SIGNATURE_DATE_X,
+				SIGNATURE_DATE_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			string backlash = GetRegKey("PDF_BACKLASH_TEXT") + " " +
 				GetRegKey("PDF_BACKLASH_RES");
 			drawTextRight(pageTwo, backlash,
-				CreatePDF.BLACK_TEXT, 550,
-				770, CreatePDF.SMALL_FONT,
+				CreatePDF.BLACK_TEXT, BACKLASH_RESULT_X,
+				BACKLASH_RESULT_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_SOFTFOOT_FOOTER"),
@@ -484,12 +484,12 @@ namespace EvriRen
 
 			drawText(pageTwo, GetRegKey("PDF_UNIT_ANGLE"),
 				CreatePDF.BLACK_TEXT, ANGLE_UNIT_X,
-				85, CreatePDF.SMALL_FONT,
+				ANGLE_UNIT_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_UNIT_MOVE"),
-				CreatePDF.BLACK_TEXT, 390,
-				85, CreatePDF.SMALL_FONT,
+				CreatePDF.BLACK_TEXT, MOVE_UNIT_X,
+				MOVE_UNIT_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			drawText(pageTwo, GetRegKey("PDF_TOL_ANGLE_SIDE"),
@@ -511,7 +511,7 @@ namespace EvriRen
 
 				drawText(pageTwo, GetRegKey("PDF_TOL_COUP_DIAM_UNIT"),
 				CreatePDF.BLACK_TEXT, GAP_SIDE_UNIT_X,
-				85, CreatePDF.SMALL_FONT,
+				GAP_SIDE_UNIT_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 			}
 
@@ -860,7 +860,7 @@ namespace EvriRen
 								LOGO_X, LOGO_Y, LOGO_WIDTH, LOGO_HEIGHT);
 
 			drawImage(pageOne, imagePath + CreatePDF.QR_FILENAME,
-				QR_X, 215, QR_WIDTH, QR_HEIGHT);
+				QR_X, QR_Y, QR_WIDTH, QR_HEIGHT);
 		}
 
 
