@@ -473,7 +473,7 @@ namespace EvriRen
 
 			drawText(pageTwo, GetRegKey("PDF_DIMEN"),
 				CreatePDF.WHITE_TEXT, DIMENSION_TITLE_X,
-				TITLE_TEXT_Y, CreatePDF.BIG_FONT,
+				DIMENSION_TITLE_Y, CreatePDF.BIG_FONT,
 				CreatePDF.BOLD_TEXT);
 
 			// Tolerances.
@@ -499,14 +499,14 @@ namespace EvriRen
 
 			drawText(pageTwo, GetRegKey("PDF_TOL_MOVE_SIDE"),
 				CreatePDF.BLACK_TEXT, MOVE_SIDE_X,
-				ANGLE_SIDE_Y, CreatePDF.SMALL_FONT,
+				MOVE_SIDE_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 			if (GetRegKey("PDF_GAP") == "1")
 			{
 				drawText(pageTwo, GetRegKey("PDF_TOL_COUP_DIAM"),
 				CreatePDF.BLACK_TEXT, GAP_SIDE_X,
-				ANGLE_SIDE_Y, CreatePDF.SMALL_FONT,
+				GAP_SIDE_Y, CreatePDF.SMALL_FONT,
 				CreatePDF.REGULAR_TEXT);
 
 				drawText(pageTwo, GetRegKey("PDF_TOL_COUP_DIAM_UNIT"),
