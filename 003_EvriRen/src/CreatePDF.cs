@@ -1012,7 +1012,7 @@ namespace EvriRen
 		/// </summary>
 		private void drawTextCentered(PDFPage page, string text,
 			PDFRgbColor textColour, double xPosition, double yPosition,
-			double ySize, PDFFontBase font, double strokeWidth)
+			double width, PDFFontBase font, double strokeWidth)
 		{
 			PDFTextFormatOptions txtFormatOptions =
 							new PDFTextFormatOptions();
@@ -1021,7 +1021,7 @@ namespace EvriRen
 			page.Canvas.DrawTextBox(
 				 text, font, new PDFPen(textColour, strokeWidth),
 				 new PDFBrush(textColour), xPosition, yPosition,
-				 ySize, LOGO_Y, txtFormatOptions);
+				 width, LOGO_Y, txtFormatOptions);
 		}
 
 		/// <summary>
