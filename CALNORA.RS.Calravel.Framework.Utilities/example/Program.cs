@@ -8,7 +8,7 @@ namespace CALNORA.RS.Calravel.Framework.Utilities.Example
     /// <summary>
     /// Example of the Utilities library: logging from an XML config file, alarm bands,
     /// progress, enum display strings and a checksummed XML data file.
-    /// Usage: CALNORARSCalravelFrameworkUtilit.Example.exe [log config file]  (the log goes where the config says)
+    /// Usage: CALNORA.RS.Calravel.Framework.Utilities.Example.exe [log config file]  (the log goes where the config says)
     /// </summary>
     public static class Program
     {
