@@ -11,7 +11,7 @@ namespace CALNORA.RS.Calravel.Framework.Platform.Example
     /// <summary>
     /// Example of the Platform library: paths, emulation, unit ID, screen and fonts, screen capture,
     /// power notifications, licensing and the daily reboot watchdog.
-    /// Usage: CALNORARSCalravelFrameworkPlatfo.Example.exe [user folder]  (needs an X display; an
+    /// Usage: CALNORA.RS.Calravel.Framework.Platform.Example.exe [user folder]  (needs an X display; an
     /// IsEmulating.txt in the user folder turns emulation on)
     /// </summary>
     public static class Program
