@@ -6,7 +6,7 @@ Imports Stubs.ZigBit
 ''' Example of the Comms library: starts the ZigBit module stand-in with one head on its network,
 ''' initialises the Device as coordinator on the stand-in's port, queries the module's version and
 ''' sends the head a text, which the head answers.
-''' Usage: CALNORARSCalravelFrameworkComms.Example.exe
+''' Usage: CALNORA.RS.Calravel.Framework.Comms.Example.exe
 ''' </summary>
 Module Program
 
