@@ -1,5 +1,5 @@
 // Stand-in for PDF4NET's drawing types (O2S.Components.PDF4NET.Graphics, a commercial library no registry serves):
-// only what 003_EvriRen calls, drawn with PDFsharp's XGraphics. Coordinates are points from the page's top left.
+// only what EvriRen calls, drawn with PDFsharp's XGraphics. Coordinates are points from the page's top left.
 // Text is filled with the brush; the pen's outline around the glyphs is not drawn.
 using System;
 using O2S.Components.PDF4NET.Graphics.Fonts;

@@ -1,5 +1,5 @@
 // Stand-in for PDF4NET's document and page (O2S.Components.PDF4NET, a commercial library no registry serves):
-// only what 003_EvriRen calls; the PDF itself is written by the NuGet package PDFsharp.
+// only what EvriRen calls; the PDF itself is written by the NuGet package PDFsharp.
 using System;
 using System.Collections.Generic;
 using O2S.Components.PDF4NET.Graphics;

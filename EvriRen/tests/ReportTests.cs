@@ -96,7 +96,7 @@ namespace EvriRen.Tests
         /// <summary>Writes the example settings with the given name/value pairs changed, runs the program, returns its error output.</summary>
         private string Run(params string[] changes)
         {
-            var values = XDocument.Load(Path.Combine(Root, "003_EvriRen/example/values.xml"));
+            var values = XDocument.Load(Path.Combine(Root, "EvriRen/example/values.xml"));
             changes = changes.Concat(new[] { "PDF_OUTPATH", pdf }).ToArray();
             for (int i = 0; i < changes.Length; i += 2)
                 values.Root.Elements().Single(v => (string)v.Attribute("name") == changes[i]).Value = changes[i + 1];
