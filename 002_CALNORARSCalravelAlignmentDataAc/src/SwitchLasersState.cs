@@ -32,23 +32,23 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             SwitchLaserFunc switchLaser = new SwitchLaserFunc(swCmd, PostClientEvent);
             switchLaser.Head = HeadType.eHEAD_A;
 
-            AlignmentData pn = null;
-            OpCodes x = switchLaser.ExecuteCommand(ref pn);
-            if (x != OpCodes.eSUCCESS)
+            AlignmentData clsData = null;
+            OpCodes eOpCodes = switchLaser.ExecuteCommand(ref clsData);
+            if (eOpCodes != OpCodes.eSUCCESS)
             {
-                OnError(x, "Failed to switch laser for head A");
+                OnError(eOpCodes, "Failed to switch laser for head A");
                 return;
             }
 
             switchLaser.Head = HeadType.eHEAD_B;
-            x = switchLaser.ExecuteCommand(ref pn);
-            if (x != OpCodes.eSUCCESS)
+            eOpCodes = switchLaser.ExecuteCommand(ref clsData);
+            if (eOpCodes != OpCodes.eSUCCESS)
             {
-                OnError(x, "Failed to switch laser for head B");
+                OnError(eOpCodes, "Failed to switch laser for head B");
                 return;
             }
 
-            PostClientEvent(new CommandResponseEvent<OpCodes>(x, Command));
+            PostClientEvent(new CommandResponseEvent<OpCodes>(eOpCodes, Command));
 
             ChangeState(typeof(IdleState));
         }
