@@ -142,12 +142,12 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 Log.Instance().Err("{0}: Invalid calibration data set", GetType());
                 return;
             }
-            var tblDT = m_clsCalibData.TempOffsets.Rows.Cast<InclinometerCalibData.TempOffsetsRow>();
-            var clsTmp = from clsRow in tblDT
+            var tblTempOffsets = m_clsCalibData.TempOffsets.Rows.Cast<InclinometerCalibData.TempOffsetsRow>();
+            var queryTempOffsets = from clsRow in tblTempOffsets
                          where (!clsRow.IsHeadTypeNull() && !clsRow.IsTempNull() && !clsRow.IsXOffsetNull() && !clsRow.IsYOffsetNull() && clsRow.HeadType == m_eHead.ToString())
                          orderby clsRow.Temp
                          select new TempOffset(clsRow.XOffset, clsRow.YOffset, clsRow.Temp);
-            m_astcTempOffsets = clsTmp.ToArray();
+            m_astcTempOffsets = queryTempOffsets.ToArray();
         }
 
         /// <summary>
@@ -262,17 +262,17 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             }
 
             // Read the normalised calib points
-            InclinometerADCReadings stcUp = clsNormIncCalib[Position.eDOWN];
-            double fXDown = stcUp.X;
-            double fYDown = stcUp.Y;
+            InclinometerADCReadings stcDown = clsNormIncCalib[Position.eDOWN];
+            double fXDown = stcDown.X;
+            double fYDown = stcDown.Y;
 
             InclinometerADCReadings stcLeft = clsNormIncCalib[Position.eLEFT];
             double fXLeft = stcLeft.X;
             double fYLeft = stcLeft.Y;
 
-            InclinometerADCReadings stcDown = clsNormIncCalib[Position.eUP];
-            double fXUp = stcDown.X;
-            double fYUp = stcDown.Y;
+            InclinometerADCReadings stcUp = clsNormIncCalib[Position.eUP];
+            double fXUp = stcUp.X;
+            double fYUp = stcUp.Y;
 
             InclinometerADCReadings stcRight = clsNormIncCalib[Position.eRIGHT];
             double fXRight = stcRight.X;
