@@ -489,7 +489,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                         break;
                 }
 
-                if ((Math.Abs(1.0 / fResult) < Math.Pow(10.0, (double)(-ndecimals))))
+                if ((Math.Abs(1.0 / fResult) < Math.Pow(10.0, -ndecimals)))
                 {
                     Log.Instance().Err("Can't correct for {0} orientation at {1}radians", CurrentCorrectionPlane, fAvgAngle);
                     fResult = 0.0;
@@ -821,7 +821,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 m_nNumAnglesAveraged += 1;
             }
 
-            double fNewWeightFactor = 1.0 / (double)m_nNumAnglesAveraged;
+            double fNewWeightFactor = 1.0 / m_nNumAnglesAveraged;
             double fOldAverageWeightFactor = 1 - fNewWeightFactor;
             m_fAverageDeltaAngle = fNewWeightFactor * fDeltaAngle + fOldAverageWeightFactor * m_fAverageDeltaAngle;
             m_bPreviousAngleValid = true;

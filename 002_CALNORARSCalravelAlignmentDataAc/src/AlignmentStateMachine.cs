@@ -85,18 +85,14 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition {
         private AlignmentStateMachine() {
         }
         private void OnAlignmentEvent(CommandResponseEvent<OpCodes> evtCmdResponse) {
-            Log.Instance().Info("AlignmentStateMachine.OnAlignmentEvent({0})", new object[] {
-                evtCmdResponse
-            });
+            Log.Instance().Info("AlignmentStateMachine.OnAlignmentEvent({0})", evtCmdResponse);
             if (evtCmdResponse.Status == OpCodes.eNO_HEAD) {
                 CmdFunc.CheckBattStateNextCmd();
             }
 
             AlignmentCommand alignmentCommand = evtCmdResponse.SourceCommand as AlignmentCommand;
-            if (alignmentCommand == null || base.ClientInvoker == null || base.ClientInvoker.IsDisposed || ((object)base.ClientInvoker).GetHashCode() != alignmentCommand.ClientId) {
-                Log.Instance().Warn("Event {0} discarded as client mismatch", new object[] {
-                    evtCmdResponse
-                });
+            if (alignmentCommand == null || base.ClientInvoker == null || base.ClientInvoker.IsDisposed || base.ClientInvoker.GetHashCode() != alignmentCommand.ClientId) {
+                Log.Instance().Warn("Event {0} discarded as client mismatch", evtCmdResponse);
                 return;
             }
             if (evtCmdResponse.Data is HeadData) {

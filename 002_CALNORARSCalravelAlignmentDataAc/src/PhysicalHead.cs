@@ -521,7 +521,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 rclsBitCloudVer = new Version(0,0,0);
                 rclsSerialNetVer = new Version(0,0,0);
             }
-            else if (nFwVer >= Convert.ToInt32(0x1) * k_nMaxNumFrames + Convert.ToInt32(0x1))    // 0x100 + 0x1
+            else if (nFwVer >= 0x1 * k_nMaxNumFrames + 0x1)    // 0x100 + 0x1
             {
                 StatusData clsStatus;
                 eOpCode = GetStatusData(out clsStatus);
@@ -590,7 +590,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         {
             int nFwVer;
             OpCodes eOpCode = GetFirmwareVersion(out nFwVer);
-            if (eOpCode == OpCodes.eSUCCESS && nFwVer < Convert.ToInt32(0x2) * k_nMaxNumFrames + Convert.ToInt32(0x3))
+            if (eOpCode == OpCodes.eSUCCESS && nFwVer < 0x2 * k_nMaxNumFrames + 0x3)
             {
                 eOpCode = OpCodes.eNOT_SUPPORTED;
             }

@@ -407,7 +407,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                 // Write and read for a short while
                 WriteTcp(m_strTx);
                 m_strRx = ReadTcp();
-                ((System.Threading.EventWaitHandle)m_evtThreadExit).Set();
+                m_evtThreadExit.Set();
             }
             #endregion
             #region NON-PUBLIC FACTORY OPERATIONS
