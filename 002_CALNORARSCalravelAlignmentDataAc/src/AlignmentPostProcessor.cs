@@ -300,7 +300,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
             public void Initialise(IList<Measurement> aclsInitialMeas, double fA, double fD, double fB, double fC)
             {
-                if (aclsInitialMeas.Count < 3)
+                if (aclsInitialMeas.Count < k_nMinNumDataPoints)
                 {
                     Log.Instance().Err("Cannot init corrections, invalid number of meas points: {0}", aclsInitialMeas.Count);
                     return;
@@ -622,7 +622,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         public static Misalignment CalcMisalignment(IList<Measurement> aclsMeas, double fDistStaticToMoveable, double fDistCouplingToMoveable)
         {
             Misalignment clsResult = new Misalignment();
-            if (aclsMeas.Count >= 3)
+            if (aclsMeas.Count >= k_nMinNumDataPoints)
             {
                 try
                 {

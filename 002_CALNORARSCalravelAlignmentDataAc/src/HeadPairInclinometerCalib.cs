@@ -714,11 +714,11 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 		{
 			if (fRefAngle < -170 && rfAngle > 170)
 			{
-				rfAngle = rfAngle - 360;
+				rfAngle = rfAngle - k_fOneRotation;
 			}
 			else if (fRefAngle > 170 && rfAngle < -170)
 			{
-				rfAngle = rfAngle + 360;
+				rfAngle = rfAngle + k_fOneRotation;
 			}
 		}
 
