@@ -263,9 +263,9 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             if (m_mapHeadData.ContainsKey(clsData.SourceHead))
             {
                 HeadDesignation eOpposingHead = GetOpposingHead(clsData.SourceHead);
-                CombinedData clsData1 = m_mapHeadData[clsData.SourceHead];
-                clsData1.SourceHead = eOpposingHead;
-                m_mapHeadData[eOpposingHead] = clsData1;
+                CombinedData clsExistingData = m_mapHeadData[clsData.SourceHead];
+                clsExistingData.SourceHead = eOpposingHead;
+                m_mapHeadData[eOpposingHead] = clsExistingData;
             }
 
             m_mapHeadData[clsData.SourceHead] = clsData;

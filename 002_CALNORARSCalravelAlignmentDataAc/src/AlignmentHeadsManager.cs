@@ -822,10 +822,10 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
             }
             else
             {
-                ZigBitConfig.HeadsDataTable tblUnpaired = m_clsZigBitConfig.Heads;
+                ZigBitConfig.HeadsDataTable tblHeads = m_clsZigBitConfig.Heads;
                 List<ZigBitConfig.HeadsRow> lstRemoveRows = new List<ZigBitConfig.HeadsRow>();
 
-                foreach (var rowHead in tblUnpaired)
+                foreach (var rowHead in tblHeads)
                 {
                     HeadType eHeadType = AlignmentHead.ConvertHeadType(rowHead.Type);
                     if (!IsValidPairedHeadType(eHeadType))
@@ -857,7 +857,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
                 foreach (var rowRemove in lstRemoveRows)
                 {
-                    tblUnpaired.RemoveHeadsRow(rowRemove);
+                    tblHeads.RemoveHeadsRow(rowRemove);
                 }
             }
         }

@@ -669,21 +669,21 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 			// 3. Perform the wraparound datafix
 			for (int nCalibIndex = 0; nCalibIndex < k_nNumWraparoundRows; nCalibIndex++)
 			{
-				int nCalibSkip1 = nCalibIndex;
-				int nCalibSkip2 = nAngleCalibRows - k_nNumWraparoundRows + nCalibIndex;
+				int nStartRowIndex = nCalibIndex;
+				int nEndRowIndex = nAngleCalibRows - k_nNumWraparoundRows + nCalibIndex;
 
-				leftWraparoundInfinitesimalsA[nCalibIndex] = new AngleCal(rawWithWraparoundPointsA[nCalibSkip2].Nominal - k_fOneRotation,
-											 rawWithWraparoundPointsA[nCalibSkip2].Actual - k_fOneRotation);
+				leftWraparoundInfinitesimalsA[nCalibIndex] = new AngleCal(rawWithWraparoundPointsA[nEndRowIndex].Nominal - k_fOneRotation,
+											 rawWithWraparoundPointsA[nEndRowIndex].Actual - k_fOneRotation);
 
-				rightWraparoundInfinitesimalsA[nCalibIndex] = new AngleCal(rawWithWraparoundPointsA[nCalibSkip1].Nominal + k_fOneRotation,
-											  rawWithWraparoundPointsA[nCalibSkip1].Actual + k_fOneRotation);
+				rightWraparoundInfinitesimalsA[nCalibIndex] = new AngleCal(rawWithWraparoundPointsA[nStartRowIndex].Nominal + k_fOneRotation,
+											  rawWithWraparoundPointsA[nStartRowIndex].Actual + k_fOneRotation);
 
-				leftWraparoundInfinitesimalsB[nCalibIndex] = new AngleCal(rawWithWraparoundPointsB[nCalibSkip2].Nominal - k_fOneRotation,
-											 rawWithWraparoundPointsB[nCalibSkip2].Actual - k_fOneRotation);
+				leftWraparoundInfinitesimalsB[nCalibIndex] = new AngleCal(rawWithWraparoundPointsB[nEndRowIndex].Nominal - k_fOneRotation,
+											 rawWithWraparoundPointsB[nEndRowIndex].Actual - k_fOneRotation);
 
 
-				rightWraparoundInfinitesimalsB[nCalibIndex] = new AngleCal(rawWithWraparoundPointsB[nCalibSkip1].Nominal + k_fOneRotation,
-											  rawWithWraparoundPointsB[nCalibSkip1].Actual + k_fOneRotation);
+				rightWraparoundInfinitesimalsB[nCalibIndex] = new AngleCal(rawWithWraparoundPointsB[nStartRowIndex].Nominal + k_fOneRotation,
+											  rawWithWraparoundPointsB[nStartRowIndex].Actual + k_fOneRotation);
 			}
 
 			// 3[a].Change the calib arrays completely!

@@ -861,7 +861,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                         Log.Instance().Warn("Could not parse 'ddMMyy' date from head response: {0}", strCalDate);
                     }
 
-                    Version clsStrVersion = ParseVersion(strResponse.Substring(26, 6));
+                    Version clsSerialNetVersion = ParseVersion(strResponse.Substring(26, 6));
                     Version clsBitCloudVersion = ParseVersion(strResponse.Substring(32, 6));
 
                     SetTypeOfHead(eHeadType);
@@ -884,7 +884,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
                     }
 
                     rclsStatusData = new StatusData(bIsPaired, eHeadType, lPANId, bIsLaserOn,
-                        bIsDarkFieldSubEnabled, m_stcCalDate, clsStrVersion, clsBitCloudVersion,
+                        bIsDarkFieldSubEnabled, m_stcCalDate, clsSerialNetVersion, clsBitCloudVersion,
                         m_eVariant);
                 }
                 catch (Exception clsException)
