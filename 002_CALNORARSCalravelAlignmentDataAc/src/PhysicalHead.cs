@@ -507,8 +507,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
         public override OpCodes SendFirmwareUpdate(string strHexData)
         {
             Log.Instance().Info("Send hex data '{0}' for {1}", strHexData, ToString());
-            OpCodes eOpCode = SendCommand("W03", strHexData, k_nFirmwareUpdateTimeout);
-            return eOpCode;
+            return SendCommand("W03", strHexData, k_nFirmwareUpdateTimeout);
         }
 
         public override OpCodes GetZigbitFwVersion(out Version rclsSerialNetVer, out Version rclsBitCloudVer)
@@ -558,7 +557,6 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition
 
         public override string ToString()
         {
-            base.ToString();
             return string.Format("PhysicalHead: {0:X4}, {1}", m_nShortAddress, m_eExpectedType);
         }
 
