@@ -113,10 +113,10 @@ namespace Stubs.HeadSimulator
         {
             using (clsClient)
             {
-                NetworkStream clsStream = clsClient.GetStream();
                 string strHead = string.Empty;
                 try
                 {
+                    NetworkStream clsStream = clsClient.GetStream();
                     string strMsg;
                     while ((strMsg = Read(clsStream)) != null)
                     {
@@ -138,6 +138,7 @@ namespace Stubs.HeadSimulator
                 }
                 catch (IOException) { }
                 catch (ObjectDisposedException) { }
+                catch (InvalidOperationException) { }   // dropped before it was served
             }
         }
 
