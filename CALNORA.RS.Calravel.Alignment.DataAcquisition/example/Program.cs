@@ -18,7 +18,7 @@ namespace CALNORA.RS.Calravel.Alignment.DataAcquisition.Example
     /// Example of the alignment data acquisition, playing the handheld application's part against the
     /// ZigBit module stand-in and its two measuring heads: sets the paths and settings, pairs and
     /// initialises the heads, autoranges, acquires a reading at four shaft positions and prints them
-    /// with the misalignment. Usage: CALNORARSCalravelAlignmentDataAc.Example.exe [work folder]
+    /// with the misalignment. Usage: CALNORA.RS.Calravel.Alignment.DataAcquisition.Example.exe [work folder]
     /// (run under Xvfb: the state machine's client is a Windows Forms control).
     /// </summary>
     public static class Program
