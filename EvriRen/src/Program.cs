@@ -4,7 +4,7 @@ namespace EvriRen
     {
         static void Main()
         {
-            var pdfCreator = new CreatePDF();
+            new CreatePDF();
         }
     }
 }
